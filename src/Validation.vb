@@ -1,0 +1,7 @@
+''' <summary>
+''' Pairs a resolved member with whether it is bound late.
+''' </summary>
+Public Class Validation
+    Public memberimpl As NetMemberImpl
+    Public latebound As Boolean
+End Class
