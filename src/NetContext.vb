@@ -8,7 +8,7 @@ Public Class NetContext
     Private parentcontext_ As NetContext
     Public Event Changed()
     Friend Sub ParentChanged()
-        parentcontext_.Impl().ClearCache()
+        contextimpl_.ClearCache()
     End Sub
 
     Private Sub New(ByVal contextimpl As NetContextImpl)
@@ -60,10 +60,12 @@ Public Class NetContext
         End If
     End Sub
     Public Function AddAssembly(ByVal Sys As Short, ByVal User As Short, ByVal AssemblyBox As INetBox) As Boolean Implements INetContext.AddAssembly
-        Return contextimpl_.AddAssembly(Sys, User, NetBox.Impl(AssemblyBox))
+        AddAssembly = contextimpl_.AddAssembly(Sys, User, NetBox.Impl(AssemblyBox))
+        RaiseEvent Changed()
     End Function
     Public Function AddImport(ByVal Prefix As String) As Boolean Implements INetContext.AddImport
-        Return contextimpl_.AddImport(Prefix)
+        AddImport = contextimpl_.AddImport(Prefix)
+        RaiseEvent Changed()
     End Function
     Public Function NetNames(ByVal Flags As Integer, ByVal Prefix As String, ByVal [Imports] As String) As String Implements INetContext.NetNames
         Return contextimpl_.NetNames(Flags, Prefix, [Imports])

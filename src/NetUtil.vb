@@ -165,7 +165,7 @@ Public Class NetUtil
             AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveAssembly
             Dim factoryimpl As New NetFactoryImpl()
             factory_ = DirectCast(NetFactory.Wrap(factoryimpl), NetFactory)
-            factoryimpl.CreateAppDomain(Nothing)
+            domaindict_(factoryimpl.CreateAppDomain(Nothing).Name) = New Domain(factoryimpl.AppDomain, factory_)
             factory_.AttachCallback(Callback)
         Else
             factory_.AttachCallback(Nothing)

@@ -8,7 +8,7 @@ Friend Class _DynamicStructure : Inherits DynamicObject
 	Private dict_ As Dictionary(Of String, Object)
 
 	Public Shared Function Create _
-					(names As String, Args As Object()) As Object
+					(factoryimpl As NetFactoryImpl, names As String, Args As Object()) As Object
 
 		' Values are passed through _DynamicArray.WrapArray before being stored.
 		Dim values() As Object = _DynamicArray.WrapArray(Args)
