@@ -1964,7 +1964,7 @@ Public Class NetContextImpl
         If Mid(name_, j + 1, 1) = "[" Then
           Dim r As Integer = InStr(j, name_, "]")
           If r = 0 Then Return Nothing
-          Dim rank As Integer = r - j
+          Dim rank As Integer = r - j - 1
           t2 = If(rank = 1, t2.MakeArrayType(), t2.MakeArrayType(rank))
           j = r
         End If

@@ -142,9 +142,8 @@ Imports Microsoft.VisualBasic.CompilerServices
         If typemap Is Nothing OrElse type Is GetType(Object) Then Return type
         If type.BaseType Is GetType(_TypeProxy) Then Return GetType(Object)
         If type.IsArray Then
-            type = type.GetElementType().BaseType
-            Dim t As System.Type = Deproxy(type, typemap)
-            If t Is type Then Return t
+            Dim t As System.Type = Deproxy(type.GetElementType(), typemap)
+            If t Is type.GetElementType() Then Return type
             Dim rank As Integer = type.GetArrayRank()
             Return If(rank = 1, t.MakeArrayType(), t.MakeArrayType(rank))
         End If
@@ -326,17 +325,18 @@ Imports Microsoft.VisualBasic.CompilerServices
 
     ''' <summary>
     ''' Each proxy generic argument in the name is replaced by a marker carrying the script type
-    ''' name and its vt. The characters from position 10 of the proxy's name are parsed as its index
-    ''' into typemap_. Only the first occurrence is replaced for each argument, in argument order.
+    ''' name and its vt, with an array's suffix kept. The character at position 10 of the proxy's
+    ''' name is parsed as its index into typemap_. Only the first occurrence is replaced for each
+    ''' argument, in argument order.
     ''' </summary>
     Private Function DeproxyName(ByVal name As String) As String
         If typemap_ IsNot Nothing Then
             For Each t As System.Type In type_.GetGenericArguments()
                 If (If(t.IsArray, t.GetElementType(), t)).BaseType Is GetType(_TypeProxy) Then
-                    Dim i As Integer = CInt(t.Name.Substring(10))
+                    Dim i As Integer = CInt(t.Name.Substring(10, 1))
                     Dim vt As Integer = typemap_(i)
                     Dim s0 As String = factoryimpl_.GetCallbackImpl().GetVTName(vt)
-                    Dim s1 As String = "$FendaLin(" + s0 + "=" + CStr(vt) + ")"
+                    Dim s1 As String = "$FendaLin(" + s0 + "=" + CStr(vt) + ")" + t.Name.Substring(11)
                     Dim s2 As String = t.AssemblyQualifiedName
                     name = Replace(name, s2, s1, 1, 1)
                 End If
