@@ -10,6 +10,27 @@ Public Class NetBoxImpl
 
     Private factoryimpl_ As NetFactoryImpl
     Private value_ As Object
+    ' Set only on a box GetIndexed made: the array and the indexes of the element it stands for.
+    Private indexedarray_ As Array
+    Private indexes_() As Integer
+
+    ' The one- and two-argument functions of Util in the order src/Ops.vb declares them: the
+    ' operator numbers the host passes are indexes into these tables.
+    Private Shared ReadOnly monadicops_() As Func(Of Object, Object) = {
+        AddressOf Util.Abs_, AddressOf Util.Asc_, AddressOf Util.AscW_, AddressOf Util.Atan_,
+        AddressOf Util.Chr_, AddressOf Util.ChrW_, AddressOf Util.Cos_, AddressOf Util.Exp_,
+        AddressOf Util.LCase_, AddressOf Util.Log_, AddressOf Util.LTrim_, AddressOf Util.Neg_,
+        AddressOf Util.Not_, AddressOf Util.Pos_, AddressOf Util.RTrim_, AddressOf Util.Sgn_,
+        AddressOf Util.Sin_, AddressOf Util.Space_, AddressOf Util.Sqrt_, AddressOf Util.StrReverse_,
+        AddressOf Util.SystemTypeName_, AddressOf Util.Tan_, AddressOf Util.Trim_, AddressOf Util.TypeName_,
+        AddressOf Util.UCase_, AddressOf Util.VBTypeName_}
+    Private Shared ReadOnly dyadicops_() As Func(Of Object, Object, Object) = {
+        AddressOf Util.Pow_, AddressOf Util.Mul_, AddressOf Util.Div_, AddressOf Util.IDv_,
+        AddressOf Util.Mod_, AddressOf Util.Add_, AddressOf Util.Sub_, AddressOf Util.Shl_,
+        AddressOf Util.Shr_, AddressOf Util.LT_, AddressOf Util.LE_, AddressOf Util.GT_,
+        AddressOf Util.GE_, AddressOf Util.EQ_, AddressOf Util.NE_, AddressOf Util.And_,
+        AddressOf Util.AndAlso_, AddressOf Util.Or_, AddressOf Util.OrElse_, AddressOf Util.Xor_,
+        AddressOf Util.Cat_, AddressOf Util.Is_, AddressOf Util.IsNot_, AddressOf Util.Like_}
 
     Public Sub New(ByVal factoryimpl As NetFactoryImpl, ByVal value As Object)
         factoryimpl_ = factoryimpl
@@ -61,8 +82,31 @@ Public Class NetBoxImpl
         Return Format(value_, Style)
     End Function
 
+    ''' <summary>
+    ''' A box GetIndexed made writes its value back into its array element, so a structure
+    ''' element changed through a member call stays changed. Any other box does nothing.
+    ''' </summary>
     Friend Sub FixIndexedArray()
+        If indexedarray_ IsNot Nothing Then indexedarray_.SetValue(value_, indexes_)
     End Sub
+
+    ''' <summary>
+    ''' The operand an operator sees: this box's own value of Nothing, or a missing argument box,
+    ''' is a null nullable and reaches Util as NullableNothing; an argument box holding Nothing
+    ''' (the host's Nothing) passes Nothing.
+    ''' </summary>
+    Private Shared Function OpValue(ByVal boximpl As NetBoxImpl, ByVal self As Boolean) As Object
+        If boximpl Is Nothing OrElse self AndAlso boximpl.value_ Is Nothing Then Return Util.NullableNothing
+        Return boximpl.value_
+    End Function
+
+    ''' <summary>
+    ''' The null marker never leaves the operators: it comes back as Nothing.
+    ''' </summary>
+    Private Shared Function OpResult(ByVal result As Object) As Object
+        If result Is Util.NullableNothing Then Return Nothing
+        Return result
+    End Function
 
     Public Function GetValue() As Object
         Return value_
@@ -73,95 +117,110 @@ Public Class NetBoxImpl
     End Sub
 
     Public Function IsArray() As Boolean
-        Throw New NotImplementedException()
+        Return TypeOf value_ Is Array
     End Function
 
     Public Function IsComObject() As Boolean
-        Throw New NotImplementedException()
+        Return value_ IsNot Nothing AndAlso value_.GetType().IsCOMObject
     End Function
 
     Public Function IsError() As Boolean
-        Throw New NotImplementedException()
+        Return TypeOf value_ Is Exception
     End Function
 
     Public Function IsMissing() As Boolean
-        Throw New NotImplementedException()
+        Return TypeOf value_ Is Missing
     End Function
 
     Public Function IsNothing() As Boolean
-        Throw New NotImplementedException()
+        Return value_ Is Nothing
     End Function
 
     Public Function IsReference() As Boolean
-        Throw New NotImplementedException()
+        Return Not TypeOf value_ Is ValueType
     End Function
 
     Public Function GetLBound(ByVal I As Short) As Integer
-        Throw New NotImplementedException()
+        Return DirectCast(value_, Array).GetLowerBound(I - 1)
     End Function
 
     Public Function GetUBound(ByVal I As Short) As Integer
-        Throw New NotImplementedException()
+        Return DirectCast(value_, Array).GetUpperBound(I - 1)
     End Function
 
     Public Function ExecMonadicOp(ByVal Opnum As Short) As NetBoxImpl
-        Throw New NotImplementedException()
+        Return factoryimpl_.CreateBoxImpl(OpResult(monadicops_(Opnum)(OpValue(Me, True))))
     End Function
 
     Public Function ExecDyadicOp(ByVal Opnum As Short, ByVal boximpl As NetBoxImpl) As NetBoxImpl
-        Throw New NotImplementedException()
+        Return factoryimpl_.CreateBoxImpl(OpResult(dyadicops_(Opnum)(OpValue(Me, True), OpValue(boximpl, False))))
     End Function
 
     Public Function ExecBooleanOp(ByVal Opnum As Short, ByVal boximpl As NetBoxImpl) As Boolean
-        Throw New NotImplementedException()
+        Return CBool(dyadicops_(Opnum)(OpValue(Me, True), OpValue(boximpl, False)))
     End Function
 
     Public Sub ExecAssignOp(ByVal Opnum As Short, ByVal boximpl As NetBoxImpl)
-        Throw New NotImplementedException()
+        Dim obj1 As Object = OpValue(Me, True)
+        Util.SetOp_(Opnum, obj1, OpValue(boximpl, False))
+        value_ = OpResult(obj1)
     End Sub
 
+    ''' <summary>
+    ''' Visual Basic's string conversion where the value has one, otherwise its ToString.
+    ''' </summary>
     Public Function ToString2() As String
-        Return CStr(value_)
+        If value_ Is Nothing OrElse TypeOf value_ Is IConvertible Then Return CStr(value_)
+        Return value_.ToString()
     End Function
 
     Public Sub Dispose()
-        Throw New NotImplementedException()
+        ' Only a disposable value has anything to let go.
+        If TypeOf value_ Is IDisposable Then DirectCast(value_, IDisposable).Dispose()
     End Sub
 
     Public Function GetTypeName(ByVal Raw As Boolean) As String
-        Throw New NotImplementedException()
+        ' Raw gives the .NET name; otherwise the name as the host shows the type.
+        If value_ Is Nothing Then Return TypeName(Nothing)
+        If Raw Then Return value_.GetType().FullName
+        Return GetNetType().VBName
     End Function
 
     Public Function GetIndexed(ByVal Indexes() As Integer) As NetBoxImpl
-        Throw New NotImplementedException()
+        Dim arr As Array = DirectCast(value_, Array)
+        Dim boximpl As New NetBoxImpl(factoryimpl_, arr.GetValue(Indexes))
+        boximpl.indexedarray_ = arr
+        boximpl.indexes_ = Indexes
+        Return boximpl
     End Function
 
     Public Sub SetIndexed(ByVal Indexes() As Integer, ByVal boximpl As NetBoxImpl)
-        Throw New NotImplementedException()
+        DirectCast(value_, Array).SetValue(Value(boximpl), Indexes)
     End Sub
 
     Public Function GetRank() As Integer
-        Throw New NotImplementedException()
+        Return DirectCast(value_, Array).Rank
     End Function
 
     Public Function GetEnumerator() As NetBoxImpl
-        Throw New NotImplementedException()
+        Return factoryimpl_.CreateBoxImpl(DirectCast(value_, IEnumerable).GetEnumerator())
     End Function
 
     Public Sub EnumeratorReset()
-        Throw New NotImplementedException()
+        DirectCast(value_, IEnumerator).Reset()
     End Sub
 
     Public Function EnumeratorMoveNext() As Boolean
-        Throw New NotImplementedException()
+        Return DirectCast(value_, IEnumerator).MoveNext()
     End Function
 
     Public Function EnumeratorCurrent() As NetBoxImpl
-        Throw New NotImplementedException()
+        Return factoryimpl_.CreateBoxImpl(DirectCast(value_, IEnumerator).Current)
     End Function
 
     Public Function Copy() As NetBoxImpl
-        Throw New NotImplementedException()
+        ' A boxed structure is copied, so changing one box leaves the other as it was.
+        Return New NetBoxImpl(factoryimpl_, System.Runtime.CompilerServices.RuntimeHelpers.GetObjectValue(value_))
     End Function
 
     Public Sub AddRemoveHandler(ByVal eventinfoboximpl As NetBoxImpl, ByVal netdelegateboximpl As NetBoxImpl, ByVal Add As Boolean)
@@ -169,7 +228,8 @@ Public Class NetBoxImpl
     End Sub
 
     Public Function GetNetType() As NetTypeImpl
-        Throw New NotImplementedException()
+        If value_ Is Nothing Then Return Nothing
+        Return factoryimpl_.GetNetTypeImpl(value_.GetType())
     End Function
 
     Public Function GetEventInfo(ByVal EventName As String) As NetBoxImpl
@@ -185,7 +245,7 @@ Public Class NetBoxImpl
     End Function
 
     Public Sub ThrowException()
-        Throw New NotImplementedException()
+        Throw DirectCast(value_, Exception)
     End Sub
 
     Public Function ManageNetDelegates(ByRef boximpl As NetBoxImpl, ByVal ComDelegate As IntPtr, ByVal eventboximpl As NetBoxImpl) As NetBoxImpl
@@ -193,15 +253,16 @@ Public Class NetBoxImpl
     End Function
 
     Public Function IsString() As Boolean
-        Throw New NotImplementedException()
+        Return TypeOf value_ Is String
     End Function
 
     Public Function AsNetType() As NetTypeImpl
-        Throw New NotImplementedException()
+        Return factoryimpl_.GetNetTypeImpl(DirectCast(value_, Type))
     End Function
 
     Public Function GetIndexed2(ByVal Indexes() As Integer) As NetBoxImpl
-        Throw New NotImplementedException()
+        ' The element's value alone: a box of its own, not tied to the array, Nothing for Nothing.
+        Return factoryimpl_.CreateBoxImpl(DirectCast(value_, Array).GetValue(Indexes))
     End Function
 
     Public Function IsDynamic() As Boolean
@@ -209,39 +270,48 @@ Public Class NetBoxImpl
     End Function
 
     Public Function GetDynamic() As NetBoxImpl
-        Throw New NotImplementedException()
+        Return factoryimpl_.CreateBoxImpl(factoryimpl_.WrapObject(value_))
     End Function
 
     Public Function GetDynamicField(ByVal FieldName As String) As NetBoxImpl
-        Throw New NotImplementedException()
+        Return factoryimpl_.CreateBoxImpl(CallByName(value_, FieldName, CallType.Get))
     End Function
 
     Public Function GetDynamicIndexed(ByVal Index As Integer) As NetBoxImpl
-        Throw New NotImplementedException()
+        Return factoryimpl_.CreateBoxImpl(value_(Index))
     End Function
 
     Public Function GetDynamicLength() As Integer
-        Throw New NotImplementedException()
+        Return value_.Length
     End Function
 
     Public Function GetDynamicNames() As String
-        Throw New NotImplementedException()
+        Dim provider As System.Dynamic.IDynamicMetaObjectProvider = DirectCast(value_, System.Dynamic.IDynamicMetaObjectProvider)
+        Return String.Join(" ", provider.GetMetaObject(System.Linq.Expressions.Expression.Constant(value_)).GetDynamicMemberNames())
     End Function
 
     Public Sub SetDynamicField(ByVal FieldName As String, ByVal boximpl As NetBoxImpl)
-        Throw New NotImplementedException()
+        CallByName(value_, FieldName, CallType.Let, Value(boximpl))
     End Sub
 
     Public Function Formatted() As String
-        Throw New NotImplementedException()
+        ' A dynamic structure or array shows itself in its own form, e.g. {Id=1, name=x}.
+        If IsDynamic() Then Return value_.ToString()
+        Return ToString2()
     End Function
 
     Public Function GetElementNetType() As NetTypeImpl
-        Throw New NotImplementedException()
+        Return factoryimpl_.GetNetTypeImpl(value_.GetType().GetElementType())
     End Function
 
     Public Function AsArray() As NetBoxImpl
-        Throw New NotImplementedException()
+        ' An array stays as it is; any other sequence gives an array of its items.
+        If TypeOf value_ Is Array Then Return Me
+        Dim items As New ArrayList()
+        For Each item As Object In DirectCast(value_, IEnumerable)
+            items.Add(item)
+        Next
+        Return New NetBoxImpl(factoryimpl_, items.ToArray())
     End Function
 
     Public Function GetValueRaw() As Object
@@ -249,14 +319,16 @@ Public Class NetBoxImpl
     End Function
 
     Public Function GetExceptionDesc() As String
-        Throw New NotImplementedException()
+        ' Worded as _DynamicDllManager.CallMain words a failure.
+        Dim ex As Exception = DirectCast(value_, Exception)
+        Return "(" & Marshal.GetHRForException(ex) & ") " & ex.Message
     End Function
 
     Public Function GetStringBuilderCapacity() As Integer
-        Throw New NotImplementedException()
+        Return DirectCast(value_, System.Text.StringBuilder).Capacity
     End Function
 
     Public Sub SetStringBuilderValue(ByVal Value As String)
-        Throw New NotImplementedException()
+        DirectCast(value_, System.Text.StringBuilder).Clear().Append(Value)
     End Sub
 End Class

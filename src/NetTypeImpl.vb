@@ -445,6 +445,8 @@ Imports Microsoft.VisualBasic.CompilerServices
         Dim result As Object = Nothing
         Try
             result = InvokeMember_(target, contextimpl, MemberName, InvokeKind, a, Names, Hint)
+            ' target came back as the structure the call may have changed: the box keeps it.
+            If boximpl IsNot Nothing AndAlso TypeOf target Is ValueType Then boximpl.SetValue(target)
             ' Gives the box a chance to update an array after an indexed element was changed
             ' through it. The call is skipped when there is no box.
             If boximpl IsNot Nothing Then boximpl.FixIndexedArray()
@@ -457,7 +459,7 @@ Imports Microsoft.VisualBasic.CompilerServices
         Return factoryimpl_.CreateBoxImpl(result)
     End Function
 
-    Private Function InvokeMember_(ByVal target As Object, ByVal contextimpl As NetContextImpl, ByVal MemberName As String, ByVal InvokeKind As Short, ByRef values() As Object, ByVal Names() As String, ByRef Hint As Integer) As Object
+    Private Function InvokeMember_(ByRef target As Object, ByVal contextimpl As NetContextImpl, ByVal MemberName As String, ByVal InvokeKind As Short, ByRef values() As Object, ByVal Names() As String, ByRef Hint As Integer) As Object
         Dim dynamic As Boolean = (InvokeKind And 1024) <> 0
         ' The dynamic path is for IDynamicMetaObjectProvider targets. When bit 128 is clear,
         ' InvokeKind's low bits are passed to CallByName as a CallType unchanged. Otherwise only
