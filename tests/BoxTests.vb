@@ -98,6 +98,12 @@ Public Class BoxTests
         Assert.Equal("k", h.Invoke(de, a.GetIndexed2({1}), "Key", 1).GetValue())
         h.Invoke(de, a.GetIndexed2({0}), "Key", 2, h.Box("lost"))
         Assert.Null(h.Invoke(de, a.GetIndexed({0}), "Key", 1))
+
+        ' The same through an early-bound member.
+        Dim lb As Boolean, byrefs As Integer, nullable As Boolean, ex As INetBox = Nothing
+        Dim key As INetMember = de.Validate(h.Context, "Key", 2, Nothing, Nothing, Nothing, lb)
+        key.InvokeMember(a.GetIndexed({0}), 2, {h.Box("early")}, byrefs, nullable, ex)
+        Assert.Equal("early", h.Invoke(de, a.GetIndexed2({0}), "Key", 1).GetValue())
     End Sub
 
     <Fact>
