@@ -38,6 +38,8 @@ Public Class ProxyTests
         Dim t As INetType = h.Resolve("System.Object")
         Assert.Equal(3, h.Invoke(t, d, "Length", 1 Or 256).GetValue())
         Assert.Equal("{{a=1}, null, x}", h.Invoke(t, d, "ToString", 256).GetValue())
+        Assert.Equal(3, d.GetDynamicLength())
+        Assert.Equal("x", d.GetDynamicIndexed(2).GetValue())
     End Sub
 
     <Fact>
