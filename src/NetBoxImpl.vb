@@ -181,7 +181,7 @@ Public Class NetBoxImpl
     End Sub
 
     Public Function CallMain(ByVal DllName As INetDllName) As String
-        Throw New NotImplementedException()
+        Return _DynamicDllManager.CallMain(DllName, DirectCast(value_, Assembly))
     End Function
 
     Public Sub ThrowException()

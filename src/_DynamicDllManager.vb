@@ -281,6 +281,7 @@ Friend Module _DynamicDllManager
   Friend Function TranslateException(DllName As INetDllName, sf As StackFrame,
    excep As Exception) As String
 
+    If sf.GetMethod() Is Nothing Then Return Nothing 'a runtime wrapper frame has no method
     Dim assemb As Reflection.Assembly = sf.GetMethod().Module.Assembly
     Dim name() As String = Split(assemb.FullName, "-", 2)
     Try
