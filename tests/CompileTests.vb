@@ -51,11 +51,9 @@ Public Class CompileTests
         Dim dn As INetDllName = Name("Main", True)
         Assert.Null(h.Util.Compile(dn, Sources("Throw New InvalidOperationException(""boom"")"), Files))
         Dim box As INetBox = h.Factory.LoadAssemblyCompiledDll(dn)
-        ' Mono gives frames their lines only under --debug and inlines the script's methods into
-        ' __zCallMain without -O=-inline; unless run so, the message stays plain.
-        If InStr(Environment.GetEnvironmentVariable("MONO_ENV_OPTIONS"), "--debug -O=-inline") > 0 Then
-            Assert.Equal("(-2146233079) boom" & vbCrLf & "[" & path & ">b.vb#3] ???", box.CallMain(dn))
-        End If
+        ' Mono gives frames their lines only under --debug and keeps the script's methods out of
+        ' __zCallMain only with -O=-inline: the test command sets both in MONO_ENV_OPTIONS.
+        Assert.Equal("(-2146233079) boom" & vbCrLf & "[" & path & ">b.vb#3] ???", box.CallMain(dn))
         ' __zTerminate forgets the code unit, so its frames are no longer translated.
         h.Factory.UnloadAssemblyCompiledDll(dn)
         Assert.Equal("(-2146233079) boom", box.CallMain(dn))
