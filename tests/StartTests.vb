@@ -1,3 +1,6 @@
+Imports System.IO
+Imports System.Runtime.InteropServices
+
 Public Class StartTests
     <Fact>
     Public Sub DefaultFactoryIsTheDomainsAndDisconnectsOnce()
@@ -9,5 +12,29 @@ Public Class StartTests
         Assert.Throws(Of KeyNotFoundException)(Sub() h.Util.DisconnectNetFactory(h.Factory))
         h.Util.AttachCallback(Nothing)
         Assert.Null(h.Util.DefaultNetFactory())
+    End Sub
+
+    <Fact>
+    Public Sub UtilReportsVersionsCleansUpAndBoxesThroughItsPointer()
+        Dim h As New Host()
+        Assert.Equal(GetType(NetUtil).Assembly.GetName().Version.ToString(), h.Util.Version)
+        Assert.Equal(40, h.Util.NetVer)
+        h.Util.Cleanup()
+        Dim punk As IntPtr = Marshal.GetIUnknownForObject(h.Util)
+        Assert.Equal(5, New NetUtil2().CreateBox(punk, 5).GetValue())
+        Marshal.Release(punk)
+    End Sub
+
+    <Fact>
+    Public Sub SetAssemblyRefusesANameWithoutAKey()
+        ' A refused assembly is dropped again, so a later call still loads its file; an accepted
+        ' one would make every later call do nothing.
+        Dim util As New NetUtil()
+        Dim copy As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".dll")
+        File.Copy(GetType(HostCallback).Assembly.Location, copy)
+        util.SetAssembly(Nothing, GetType(NetUtil).Assembly.Location, Nothing, Nothing)
+        util.SetAssembly(Nothing, copy, Nothing, Nothing)
+        Assert.Contains(AppDomain.CurrentDomain.GetAssemblies(), Function(a) a.Location = copy)
+        File.Delete(copy)
     End Sub
 End Class
