@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Reflection
+Imports System.Reflection.Emit
 Imports System.Runtime.InteropServices
 
 Public Class StartTests
@@ -30,11 +32,14 @@ Public Class StartTests
         ' A refused assembly is dropped again, so a later call still loads its file; an accepted
         ' one would make every later call do nothing.
         Dim util As New NetUtil()
-        Dim copy As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".dll")
-        File.Copy(GetType(HostCallback).Assembly.Location, copy)
+        Dim name As String = "Unkeyed" & Guid.NewGuid().ToString("N")
+        Dim ab As AssemblyBuilder = AppDomain.CurrentDomain.DefineDynamicAssembly(New AssemblyName(name), AssemblyBuilderAccess.Save, Path.GetTempPath())
+        ab.DefineDynamicModule(name, name & ".dll")
+        ab.Save(name & ".dll")
+        Dim dll As String = Path.Combine(Path.GetTempPath(), name & ".dll")
         util.SetAssembly(Nothing, GetType(NetUtil).Assembly.Location, Nothing, Nothing)
-        util.SetAssembly(Nothing, copy, Nothing, Nothing)
-        Assert.Contains(AppDomain.CurrentDomain.GetAssemblies(), Function(a) a.Location = copy)
-        File.Delete(copy)
+        util.SetAssembly(Nothing, dll, Nothing, Nothing)
+        Assert.Contains(AppDomain.CurrentDomain.GetAssemblies(), Function(a) Not a.IsDynamic AndAlso a.Location = dll)
+        File.Delete(dll)
     End Sub
 End Class
