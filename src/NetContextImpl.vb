@@ -1504,7 +1504,7 @@ Public Class NetContextImpl
     If t IsNot Nothing Then Return t
     t = factoryimpl_.VBAlias(Prefix)
     If t IsNot Nothing Then Return t
-    If Prefix = "FendaLin.Basic._Debug" OrElse Prefix.StartsWith("FendaLin.Basic._TypeProxy") Then Return thisassembly_.GetType(Prefix)
+    If Prefix = "FendaLin.Basic._Debug" OrElse Prefix.StartsWith("FendaLin.Basic._TypeProxy") Then Return Type.GetType(Prefix)
 
     Dim i As Integer = -1
     ' A name ending in "]]" carries assembly-qualified generic arguments, so its last "[" is not
@@ -1578,10 +1578,10 @@ Public Class NetContextImpl
         If r = 0 Then Exit Sub
         Dim q As Integer = InStr(i, prefix, "=")
         If q = 0 OrElse q > r Then Exit Sub
-        ' The key is the text between "$FendaLin(", which is 9 characters long, and the "=". The
+        ' The key is the text between "$FendaLin(", which is 10 characters long, and the "=". The
         ' whole "$FendaLin(...)" run is replaced by the proxy type's assembly-qualified name, or by
         ' Object's when none is found.
-        Dim k As String = Mid(prefix, i + 9, q - i - 9)
+        Dim k As String = Mid(prefix, i + 10, q - i - 10)
         Dim t As Type = factoryimpl_.GetProxyType(k, lookup, proxyindex)
         ' see comment below re proxyindex method calls for lookup
         prefix = Left(prefix, i - 1) + If(t, GetType(Object)).AssemblyQualifiedName + Mid(prefix, r + 1)
