@@ -905,7 +905,6 @@ Public Class NetContextImpl
   Friend Function FindType(ByVal TypeName As String, ByRef Matches As Integer) As Type
     Dim t As Type = Nothing
     Dim useImports As Boolean = Not TypeName.StartsWith(";")
-    If Not useImports Then TypeName = Mid(TypeName, 2)
     If findtypecache_.TryGetValue(TypeName, t) Then
       If t Is Nothing Then
         Matches = 2
@@ -914,7 +913,7 @@ Public Class NetContextImpl
       End If
       Return t
     End If
-    t = FindTypeNoCache(TypeName, AllImportPrefixs(useImports), Matches)
+    t = FindTypeNoCache(Mid(TypeName, If(useImports, 1, 2)), AllImportPrefixs(useImports), Matches)
     ' Only ambiguous and single results are cached; a name not found is searched again on each
     ' call.
     If Matches > 1 Then findtypecache_.Add(TypeName, Nothing)

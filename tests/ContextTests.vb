@@ -17,31 +17,44 @@ Public Class ContextTests
         Assert.Equal(GetType(List(Of )).FullName, h.Context.ResolveNetType("List*", m).Name)
         Assert.Null(h.Context.ResolveNetType("NoSuchType", m))
         Assert.Equal(0, m)
+        ' A leading ";" searches the name without the imports, even once the name is cached.
+        Assert.NotNull(h.Context.ResolveNetType("Encoding", m))
+        Assert.Null(h.Context.ResolveNetType(";Encoding", m))
+        Assert.NotNull(h.Context.ResolveNetType(";System.Text.Encoding", m))
     End Sub
 
     <Fact>
     Public Sub AddsAndClearsAssembliesAndImports()
         Dim h As New Host()
         Dim m As Integer
-        ' System in the user list and an assembly already held are refused.
-        Assert.False(h.Context.AddAssembly(0, 1, h.Factory.LoadAssembly("system.dll")))
-        Assert.False(h.Context.AddAssembly(0, 0, h.Factory.LoadAssembly("mscorlib")))
-        Assert.Null(h.Context.ResolveNetType("System.Uri", m))
-        Assert.True(h.Context.AddAssembly(0, 1, h.Factory.LoadAssembly("FendaLinHostStandIn")))
-        h.Context.AddAssembly(0, 1, h.Box("Missing.Ref"))
-        Assert.NotNull(h.Context.ResolveNetType("FendaLin.Host.HostCallback", m))
-        Assert.Contains("!Missing.Ref", h.Context.NetNames(9, "", ""))
-        h.Context.AddAssembly(0, 1, Nothing)
-        Assert.Null(h.Context.ResolveNetType("FendaLin.Host.HostCallback", m))
-        Assert.DoesNotContain("!Missing.Ref", h.Context.NetNames(9, "", ""))
+        Dim ctx As INetContext = h.Factory.CreateNetContext()
+        ' System goes in the system list only, and an assembly held already is not added again.
+        ctx.AddAssembly(1, 0, h.Factory.LoadAssembly("mscorlib"))
+        ctx.AddAssembly(0, 1, h.Factory.LoadAssembly("system.dll"))
+        ctx.AddAssembly(0, 1, h.Factory.LoadAssembly("mscorlib"))
+        Assert.Null(ctx.ResolveNetType("System.Uri", m))
+        Assert.Single(Split(ctx.NetNames(7, "", ""), Environment.NewLine), Function(n) n <> "")
+        ctx.AddAssembly(0, 0, h.Factory.LoadAssembly("system.dll"))
+        ctx.AddAssembly(0, 1, h.Box("Missing.Ref"))
+        ctx.AddAssembly(0, 2, h.Factory.LoadAssembly("FendaLinHostStandIn"))
+        Assert.NotNull(ctx.ResolveNetType("FendaLin.Host.HostCallback", m))
+        ' Clearing the dynamic tail keeps the user list; clearing the system list keeps Sys=1 entries.
+        ctx.AddAssembly(0, 2, Nothing)
+        Assert.Null(ctx.ResolveNetType("FendaLin.Host.HostCallback", m))
+        Assert.Contains("!Missing.Ref", ctx.NetNames(9, "", ""))
+        ctx.AddAssembly(0, 1, Nothing)
+        Assert.DoesNotContain("!Missing.Ref", ctx.NetNames(9, "", ""))
+        ctx.AddAssembly(0, 0, Nothing)
+        Assert.Null(ctx.ResolveNetType("System.Uri", m))
+        Assert.NotNull(ctx.ResolveNetType("System.String", m))
+        ctx.AddAssembly(1, 0, Nothing)
+        Assert.Null(ctx.ResolveNetType("System.String", m))
 
         h.Context.AddImport("System.Text")
         h.Context.AddImport("*")
         Assert.NotNull(h.Context.ResolveNetType("StringBuilder", m))
         h.Context.AddImport("")
         Assert.Null(h.Context.ResolveNetType("StringBuilder", m))
-        h.Context.AddAssembly(0, 0, Nothing)
-        Assert.Null(h.Context.ResolveNetType("System.Text.StringBuilder", m))
     End Sub
 
     <Fact>
@@ -49,13 +62,21 @@ Public Class ContextTests
         Dim h As New Host()
         Dim m As Integer
         Dim child As INetContext = h.Factory.CreateNetContext()
+        Dim deaf As INetContext = h.Factory.CreateNetContext()
         h.Context.AddImport("System.Text")
         child.AttachParent(h.Context)
         child.NotifyParent(True)
-        Assert.False(child.AddAssembly(0, 0, h.Factory.LoadAssembly("mscorlib")))
+        deaf.AttachParent(h.Context)
+        deaf.NotifyParent(True)
+        deaf.NotifyParent(False)
         Assert.NotNull(child.ResolveNetType("StringBuilder", m))
+        Assert.NotNull(deaf.ResolveNetType("StringBuilder", m))
         h.Context.AddImport("")
         Assert.Null(child.ResolveNetType("StringBuilder", m))
         Assert.Equal(0, m)
+        ' A child that stopped listening answers from its cache until it clears it.
+        Assert.NotNull(deaf.ResolveNetType("StringBuilder", m))
+        deaf.ClearCaches()
+        Assert.Null(deaf.ResolveNetType("StringBuilder", m))
     End Sub
 End Class

@@ -41,6 +41,8 @@ Public Class NetNamesTests
         Assert.All(names, Sub(n) Assert.True(n = "" OrElse n.StartsWith("Append(")))
         Assert.Contains("StringBuilder(ByVal capacity As System.Int32)", Lines(h, 4 Or &H110000, "StringBuilder|", "System.Text"))
         Assert.Equal({"List(Of T)", ""}, Lines(h, 4, "List*", "System.Collections.Generic"))
+        h.Context.AddAssembly(0, 0, h.Factory.LoadAssembly("System.Core"))
+        Assert.Contains("Where R", Lines(h, 3 Or &H1000, "System.Collections.Generic.List(Of System.Int32)", "System.Linq"))
         names = Lines(h, 13 Or &H100000, "StringBuilder|Append", "System.Text")
         Assert.Equal({"", "symbol_kind=Method", "symbol_name=Append"}, names.Take(3))
         Assert.Contains("*member=Append(ByVal value As System.String) As StringBuilder", names)
