@@ -71,6 +71,19 @@ Public Class NetNamesTests
     End Sub
 
     <Fact>
+    Public Sub HelpAnswersTheSummaryFromTheDocFileBesideTheAssembly()
+        Dim h As New Host()
+        h.Context.AddAssembly(0, 1, h.Factory.LoadAssembly("FendaLinHostStandIn"))
+        Dim xml As String = IO.Path.ChangeExtension(GetType(HostCallback).Assembly.Location, ".xml")
+        IO.File.WriteAllText(xml, "<doc><members><member name=""T:FendaLin.Host.HostCallback""><summary>The   host's" & vbCrLf & "  callback.</summary></member></members></doc>")
+        Try
+            Assert.Equal("The host's callback.", h.Context.NetNames(5 Or &H1000000, "HostCallback", "FendaLin.Host"))
+        Finally
+            IO.File.Delete(xml)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ScriptTypeInAGenericNameAnswersWithItsOwnName()
         Dim h As New Host()
         Assert.Equal("List(Of Foo) H", h.Context.NetNames(5, "List(Of $FendaLin(Foo=1234))", "System.Collections.Generic"))
