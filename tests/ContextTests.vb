@@ -58,7 +58,7 @@ Public Class ContextTests
     End Sub
 
     <Fact>
-    Public Sub ChildResolvesThroughItsParentUntilTheParentsImportsAreCleared()
+    Public Sub ChildResolvesThroughItsParentUntilTheParentsImportsOrAssembliesAreCleared()
         Dim h As New Host()
         Dim m As Integer
         Dim child As INetContext = h.Factory.CreateNetContext()
@@ -78,5 +78,8 @@ Public Class ContextTests
         Assert.NotNull(deaf.ResolveNetType("StringBuilder", m))
         deaf.ClearCaches()
         Assert.Null(deaf.ResolveNetType("StringBuilder", m))
+        Assert.NotNull(child.ResolveNetType("System.String", m))
+        h.Context.AddAssembly(0, 0, Nothing)
+        Assert.Null(child.ResolveNetType("System.String", m))
     End Sub
 End Class
