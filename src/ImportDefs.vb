@@ -139,7 +139,7 @@ Public Class ImportDefs
 		For Each [imports] As List(Of String) In {imps_, aliases_}
 			For Each imp As String In [imports]
 				If Not String.IsNullOrEmpty(imp) Then
-					sb.AppendLine(prefix & imp)
+					sb.Append(prefix & imp & vbCrLf)
 				End If
 			Next
 		Next

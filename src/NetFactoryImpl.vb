@@ -911,12 +911,10 @@ Public Class NetFactoryImpl
             ' Bit i of byrefs marks argument i as ByRef. Visual Basic masks an Integer shift count
             ' to 5 bits, so indexes past 31 cannot be tested and are always copied back.
             If i > 31 OrElse (byrefs And (1 << i)) <> 0 Then
-                If boximpls(i) IsNot Nothing Then
-                    Try
-                        CopyBack(boximpls(i), values(i + cci))
-                    Catch
-                    End Try
-                End If
+                Try
+                    CopyBack(boximpls(i), values(i + cci))
+                Catch
+                End Try
             End If
         Next
     End Sub

@@ -60,7 +60,7 @@ Public Class NetMember
         bi = memberimpl_.InvokeMember(NetBox.Impl(Box), invokekind, iargs, ByRefs, NullableResult, iex)
         Ex = NetBox.Wrap(iex)
 
-        If ((Ex IsNot Nothing) AndAlso ((invokekind And 2) = 0) AndAlso ByRefs <> 0) Then NetBox.CopyBack(Args, iargs, ByRefs)
+        If ((Ex Is Nothing) AndAlso ((invokekind And 2) = 0) AndAlso ByRefs <> 0) Then NetBox.CopyBack(Args, iargs, ByRefs)
 
         Return NetBox.Wrap(bi)
     End Function

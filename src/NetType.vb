@@ -86,7 +86,7 @@ Public Class NetType
         Ex = NetBox.Wrap(iex)
 
         ' The mask -1 has every bit set, so every argument is treated as by-reference.
-        If ((Ex IsNot Nothing) AndAlso ((InvokeKind And 2) = 0)) Then NetBox.CopyBack(Args, iargs, -1)
+        If ((Ex Is Nothing) AndAlso ((InvokeKind And 2) = 0)) Then NetBox.CopyBack(Args, iargs, -1)
 
         Return NetBox.Wrap(bi)
     End Function

@@ -448,16 +448,18 @@ Imports Microsoft.VisualBasic.CompilerServices
             ' Gives the box a chance to update an array after an indexed element was changed
             ' through it. The call is skipped when there is no box.
             If boximpl IsNot Nothing Then boximpl.FixIndexedArray()
+            ' A value-type target was changed in a copy of the box's value, which the box now takes.
+            If TypeOf target Is ValueType Then boximpl.SetValue(target)
             ' An exception is returned through Ex rather than thrown. In that case the result box
-            ' wraps Nothing and ByRef arguments are not copied back.
-            factoryimpl_.CopyBack(Args, a, -1, False)
+            ' wraps Nothing and ByRef arguments are not copied back, nor are they after a set.
+            If (InvokeKind And 15) < 2 Then factoryimpl_.CopyBack(Args, a, -1, False)
         Catch err As Exception
             Ex = factoryimpl_.CreateBoxImpl(err)
         End Try
         Return factoryimpl_.CreateBoxImpl(result)
     End Function
 
-    Private Function InvokeMember_(ByVal target As Object, ByVal contextimpl As NetContextImpl, ByVal MemberName As String, ByVal InvokeKind As Short, ByRef values() As Object, ByVal Names() As String, ByRef Hint As Integer) As Object
+    Private Function InvokeMember_(ByRef target As Object, ByVal contextimpl As NetContextImpl, ByVal MemberName As String, ByVal InvokeKind As Short, ByRef values() As Object, ByVal Names() As String, ByRef Hint As Integer) As Object
         Dim dynamic As Boolean = (InvokeKind And 1024) <> 0
         ' The dynamic path is for IDynamicMetaObjectProvider targets. When bit 128 is clear,
         ' InvokeKind's low bits are passed to CallByName as a CallType unchanged. Otherwise only
@@ -466,8 +468,8 @@ Imports Microsoft.VisualBasic.CompilerServices
         ' A compound assignment such as a += b is turned into a get followed by a set. The index
         ' arguments are values(1) onward, and values(0) is the right-hand operand. The low four
         ' bits of InvokeKind are replaced by 1 for the get. After the operator is applied, they
-        ' are replaced by 2 so the rest of this method performs the set with the combined value in
-        ' values(0).
+        ' are replaced by 2 so the rest of this method performs the set with the index arguments
+        ' followed by the combined value, the order a set takes.
         If Not optional_explicit AndAlso (InvokeKind And 15) > 2 Then 'Compound op
             Dim ikop As Short = CShort(InvokeKind And &HFFF0 Or 1)
             Dim lvalues(-1) As Object
@@ -481,7 +483,9 @@ Imports Microsoft.VisualBasic.CompilerServices
             Dim lHint As Integer = 0
             Dim left As Object = InvokeMember_(target, contextimpl, MemberName, ikop, lvalues, Names, lHint)
             Util.SetOp_(InvokeKind And 15, left, values(0))
-            values(0) = left
+            ReDim Preserve lvalues(lvalues.Length)
+            lvalues(UBound(lvalues)) = left
+            values = lvalues
             InvokeKind = CShort(InvokeKind And &HFFF0 Or 2)
         End If
         Dim e As Exception = Nothing
