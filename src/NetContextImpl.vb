@@ -1944,6 +1944,7 @@ Public Class NetContextImpl
     If InStr(Name, ":") <> 0 Then
       t = FindMember(Name, Matches)
     ElseIf Not Name.Contains("$FendaLin(") Then
+      If InStr(Name, "(Of ") <> 0 Then AdjustToNetTypeName(Name, AllImportPrefixs(True))
       t = FindType(Name, Matches)
     Else
       Dim argrankl As New List(Of Integer)

@@ -450,8 +450,6 @@ Imports Microsoft.VisualBasic.CompilerServices
             ' Gives the box a chance to update an array after an indexed element was changed
             ' through it. The call is skipped when there is no box.
             If boximpl IsNot Nothing Then boximpl.FixIndexedArray()
-            ' A value-type target was changed in a copy of the box's value, which the box now takes.
-            If TypeOf target Is ValueType Then boximpl.SetValue(target)
             ' An exception is returned through Ex rather than thrown. In that case the result box
             ' wraps Nothing and ByRef arguments are not copied back, nor are they after a set.
             If (InvokeKind And 15) < 2 Then factoryimpl_.CopyBack(Args, a, -1, False)

@@ -14,6 +14,7 @@ Public Class ContextTests
         Assert.Equal("System.Math", h.Context.ResolveNetType("Math:Max", m).Name)
         Assert.Equal(1, m)
         Assert.Equal(GetType(List(Of Integer)).FullName, h.Context.ResolveNetType("List`1[[System.Int32]]", m).Name)
+        Assert.Equal(GetType(Dictionary(Of String, List(Of Integer))).FullName, h.Context.ResolveNetType("Dictionary(Of String, List(Of Int32))", m).Name)
         Assert.Equal(GetType(List(Of )).FullName, h.Context.ResolveNetType("List*", m).Name)
         Assert.Null(h.Context.ResolveNetType("NoSuchType", m))
         Assert.Equal(0, m)
