@@ -164,8 +164,27 @@ Public Class NetBoxImpl
         Throw New NotImplementedException()
     End Function
 
+    ''' <summary>
+    ''' The event hookups this box made, each with the delegate that was added.
+    ''' </summary>
+    Private hookups_ As New Dictionary(Of _EventTarget, [Delegate])()
+
+    ''' <summary>
+    ''' A hookup already made is not made twice, and one never made is not removed.
+    ''' </summary>
     Public Sub AddRemoveHandler(ByVal eventinfoboximpl As NetBoxImpl, ByVal netdelegateboximpl As NetBoxImpl, ByVal Add As Boolean)
-        Throw New NotImplementedException()
+        Dim ei As EventInfo = DirectCast(Value(eventinfoboximpl), EventInfo)
+        Dim dw As _DelegateWrapper = DirectCast(Value(netdelegateboximpl), _DelegateWrapper)
+        Dim et As New _EventTarget(ei, dw.ComDelegate)
+        If Add Then
+            If Not hookups_.ContainsKey(et) Then
+                ei.AddEventHandler(value_, dw.GetDelegate())
+                hookups_.Add(et, dw.GetDelegate())
+            End If
+        ElseIf hookups_.ContainsKey(et) Then
+            ei.RemoveEventHandler(value_, hookups_(et))
+            hookups_.Remove(et)
+        End If
     End Sub
 
     Public Function GetNetType() As NetTypeImpl
@@ -173,11 +192,14 @@ Public Class NetBoxImpl
     End Function
 
     Public Function GetEventInfo(ByVal EventName As String) As NetBoxImpl
-        Throw New NotImplementedException()
+        Return factoryimpl_.GetNetTypeImpl(value_.GetType()).GetEventInfo(EventName)
     End Function
 
     Public Sub ReleaseNetDelegates()
-        Throw New NotImplementedException()
+        For Each kvp As KeyValuePair(Of _EventTarget, [Delegate]) In hookups_
+            kvp.Key.EventInfo.RemoveEventHandler(value_, kvp.Value)
+        Next
+        hookups_.Clear()
     End Sub
 
     Public Function CallMain(ByVal DllName As INetDllName) As String
@@ -188,8 +210,13 @@ Public Class NetBoxImpl
         Throw New NotImplementedException()
     End Sub
 
+    ''' <summary>
+    ''' The wrapper for the handler type of the boxed event, cached in boximpl as the handler
+    ''' type's own ManageNetDelegates caches it.
+    ''' </summary>
     Public Function ManageNetDelegates(ByRef boximpl As NetBoxImpl, ByVal ComDelegate As IntPtr, ByVal eventboximpl As NetBoxImpl) As NetBoxImpl
-        Throw New NotImplementedException()
+        Dim ei As EventInfo = DirectCast(Value(eventboximpl), EventInfo)
+        Return factoryimpl_.GetNetTypeImpl(ei.EventHandlerType).ManageNetDelegates(boximpl, ComDelegate, eventboximpl)
     End Function
 
     Public Function IsString() As Boolean

@@ -116,8 +116,10 @@ Friend Class _Binder : Inherits Binder
 		Return binder_.ChangeType(value, type, culture)
 
 	Catch ex As Exception
-		' Any failure above gets a last try through ModuleCast with the type map. A Nothing
-		' result rethrows the original exception.
+		' A script procedure bound to a delegate parameter becomes that delegate, as in
+		' CoerceArg. Any other failure above gets a last try through ModuleCast with the type
+		' map. A Nothing result rethrows the original exception.
+		If NetTypeImpl.IsDelegate(type) Then Return CoerceArg(value, type, culture)
 		Dim rslt As Object = factoryimpl_.ModuleCast _
 						(value, type, typemap_, True)
 

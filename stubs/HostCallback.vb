@@ -40,7 +40,7 @@ Public Class HostCallback
     ''' A script procedure: its pointer is an IDispatch whose default member runs the procedure.
     ''' </summary>
     Public Function MakeScriptProcedure(ByVal body As Func(Of Object(), Object)) As IntPtr
-        Return Marshal.GetIDispatchForObject(New ScriptProcedure(body))
+        Return Held(Marshal.GetIDispatchForObject(New ScriptProcedure(body)))
     End Function
 
     ''' <summary>
@@ -48,7 +48,17 @@ Public Class HostCallback
     ''' </summary>
     Public Function MakeScriptObject(ByVal obj As Object, ByVal VT As Integer) As IntPtr
         scriptobjects_(obj) = VT
-        Return Marshal.GetIUnknownForObject(obj)
+        Return Held(Marshal.GetIUnknownForObject(obj))
+    End Function
+
+    ''' <summary>
+    ''' The host holds what it made for as long as it runs: it keeps a reference of its own beside
+    ''' the caller's, so the last reference is never given back by a .NET finalizer (which aborts
+    ''' Mono when it shuts down).
+    ''' </summary>
+    Private Function Held(ByVal ptr As IntPtr) As IntPtr
+        Marshal.AddRef(ptr)
+        Return ptr
     End Function
 
     Public Function FindNetType(ByVal AppDomainName As String, ByVal LookupName As String) As INetType Implements ICOMCallback.FindNetType
