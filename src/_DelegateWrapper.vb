@@ -44,6 +44,8 @@ Friend Class _DelegateWrapper
 	''' </summary>
 	Public Function GetDelegate() As [Delegate]
 		If delegate_ Is Nothing Then
+			' The delegate's arguments go to Run in an Object array, and Run's answer is cast to
+			' the delegate's return type.
 			Dim mi As MethodInfo = dt_.DelegateType.GetMethod("Invoke")
 			Dim params As New List(Of ParameterExpression)
 			Dim args As New List(Of Expression)
@@ -52,8 +54,8 @@ Friend Class _DelegateWrapper
 				params.Add(p)
 				args.Add(Expression.Convert(p, GetType(Object)))
 			Next
-			Dim body As Expression = Expression.Call(Expression.Constant(Me),
-				GetType(_DelegateWrapper).GetMethod("Run", BindingFlags.NonPublic Or BindingFlags.Instance),
+			Dim run As Func(Of Object(), Type, Object) = AddressOf Me.Run
+			Dim body As Expression = Expression.Call(Expression.Constant(Me), run.Method,
 				Expression.NewArrayInit(GetType(Object), args), Expression.Constant(mi.ReturnType))
 			If mi.ReturnType IsNot GetType(Void) Then body = Expression.Convert(body, mi.ReturnType)
 			delegate_ = Expression.Lambda(dt_.DelegateType, body, params).Compile()
