@@ -252,7 +252,7 @@ Public Class NetBoxImpl
     End Function
 
     Public Function GetEventInfo(ByVal EventName As String) As NetBoxImpl
-        Return factoryimpl_.GetNetTypeImpl(value_.GetType()).GetEventInfo(EventName)
+        Return GetNetType().GetEventInfo(EventName)
     End Function
 
     Public Sub ReleaseNetDelegates()
