@@ -120,8 +120,11 @@ Public Class NetContextImpl
               ' empty pts gives a one-element array. pts must not be Nothing.
               Dim newpts(UBound(pts) + 1) As Type
               newpts(0) = Extm.GetParameters()(0).ParameterType
+              Dim eps() As Reflection.ParameterInfo = Extm.GetParameters()
               For i As Integer = 1 To UBound(newpts)
                 newpts(i) = pts(i - 1)
+                ' A ByRef parameter needs a ByRef type in the lookup signature, as for other methods.
+                If i < eps.Length AndAlso eps(i).ParameterType.IsByRef AndAlso Not newpts(i).IsByRef Then newpts(i) = newpts(i).MakeByRefType()
               Next
               Dim flags As Reflection.BindingFlags = BindingFlags.IgnoreCase Or BindingFlags.[Static] Or BindingFlags.[Public] Or BindingFlags.InvokeMethod Or BindingFlags.OptionalParamBinding
               Dim declaringtype As Type = Extm.DeclaringType

@@ -542,6 +542,7 @@ Public Class NetMemberImpl
     Public Function ParameterNetType(ByVal Index As Short) As NetTypeImpl
         Dim type_ As Type
         type_ = GetParameterType(Index)
+        If type_ Is Nothing Then Return Nothing
 
         Return factoryimpl_.FindOrCreateNetTypeImpl(type_, resulttypemap_)
     End Function

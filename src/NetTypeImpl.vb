@@ -960,8 +960,8 @@ Imports Microsoft.VisualBasic.CompilerServices
                 End If
             End If
             ' For a set, the last argument type belongs to the assigned value, not to an index, so
-            ' it is removed before matching.
-            If (bf And (BindingFlags.SetField Or BindingFlags.SetProperty)) <> 0 Then
+            ' it is removed before matching, when there is one.
+            If (bf And (BindingFlags.SetField Or BindingFlags.SetProperty)) <> 0 AndAlso ts.Length > 0 Then
                 'remove the last type
                 ReDim Preserve ts(UBound(ts) - 1)
             End If

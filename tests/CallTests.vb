@@ -29,6 +29,17 @@ Public Class CallSample
     End Function
 End Class
 
+''' <summary>
+''' A user extension module with a ByRef parameter: n gets the number of seps in s.
+''' </summary>
+Public Module Ext
+    <System.Runtime.CompilerServices.Extension>
+    Public Function CountSeps(ByVal s As String, ByVal sep As String, ByRef n As Integer) As String
+        n = s.Length - s.Replace(sep, "").Length
+        Return s.Replace(sep, "")
+    End Function
+End Module
+
 Public Class CallTests
     Friend Shared Function WithSample(ByVal h As Host) As INetType
         h.Context.AddAssembly(0, 1, h.Factory.LoadAssembly(GetType(CallSample).Assembly.FullName))

@@ -69,4 +69,40 @@ Public Class MemberTests
         Dim count = it.CreateArrayType(1).Validate(h.Context, "Count", 0, Nothing, Nothing, Nothing, late)
         Assert.Equal(3, Run(count, h.Box(New Integer() {1, 2, 3}), 0, b).GetValue())
     End Sub
+
+    ''' <summary>
+    ''' A user extension with a ByRef parameter is found late- and early-bound; its ByRef argument's
+    ''' box gets the new value.
+    ''' </summary>
+    <Fact>
+    Public Sub ExtensionWithByRefParameter()
+        Dim h As New Host()
+        CallTests.WithSample(h)
+        h.Context.AddImport("FendaLin.Basic.Tests")
+        Dim st = h.Resolve("System.String"), it = h.Resolve("System.Int32")
+        Dim args() As INetBox = {h.Box(","), h.Box(0)}
+        Assert.Equal("abc", h.Invoke(st, h.Box("a,b,c"), "CountSeps", 0, args).GetValue())
+        Assert.Equal(2, args(1).GetValue())
+        Dim b As Integer
+        args = {h.Box(";"), h.Box(0)}
+        Assert.Equal("ab", Run(Member(h, st, "CountSeps", 0, st, it), h.Box("a;b"), 0, b, args).GetValue())
+        Assert.Equal(2, b)
+        Assert.Equal(1, args(1).GetValue())
+    End Sub
+
+    <Fact>
+    Public Sub ParameterNetTypePastTheLastParameter()
+        Dim h As New Host()
+        Dim st = CallTests.WithSample(h), it = h.Resolve("System.Int32")
+        Assert.Null(Member(h, st, "Add", 0, it).ParamterNetType(2))
+        Assert.Equal(it.CreateArrayType(1).Name, Member(h, st, "Sum", 0, it).ParamterNetType(3).Name)
+    End Sub
+
+    <Fact>
+    Public Sub SetOfMissingMemberWithoutNetTypes()
+        Dim h As New Host()
+        Dim late As Boolean = True
+        Assert.Null(CallTests.WithSample(h).Validate(h.Context, "NoSuchMember", 2, Nothing, Nothing, Nothing, late))
+        Assert.False(late)
+    End Sub
 End Class
