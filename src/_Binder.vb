@@ -47,14 +47,23 @@ Friend Class _Binder : Inherits Binder
 			  (bindingAttr, match, args, modifiers, culture, names, state)
 
 		Catch ex As MissingMethodException
-			' The default binder found no match, so coerce the arguments against the first
-			' candidate's parameters only and retry. If they cannot be coerced, the original
-			' MissingMethodException is rethrown.
-			If Not CoerceArgs(match(0).GetParameters, args, culture) Then
-				Throw
-			End If
-			Return binder_.BindToMethod _
-				  (bindingAttr, match, args, modifiers, culture, names, state)
+			' The default binder found no match, so each candidate in turn gets the arguments as
+			' given, coerced to its parameters, and the first that binds wins. If none does, the
+			' original MissingMethodException is rethrown.
+			Dim given() As Object = DirectCast(args.Clone(), Object())
+			For Each m As MethodBase In match
+				given.CopyTo(args, 0)
+				Try
+					If CoerceArgs(m.GetParameters, args, culture) Then
+						Return binder_.BindToMethod _
+							  (bindingAttr, New MethodBase() {m}, args, modifiers, culture, names, state)
+					End If
+				Catch e As InvalidCastException
+				Catch e As MissingMethodException
+				End Try
+			Next
+			given.CopyTo(args, 0)
+			Throw
 
 		Catch ex As AmbiguousMatchException
 			' Ambiguity can come from generic and non-generic overloads matching together.
@@ -337,6 +346,9 @@ Friend Class _Binder : Inherits Binder
 		' Object and delegate parameters accept any argument; delegates are built later in
 		' CoerceArg.
 		If toType Is GetType(Object) OrElse NetTypeImpl.IsDelegate(toType) Then Return True
+		' A script object of the host arrives as a COM object; an interface parameter accepts it,
+		' and CoerceArg casts it with ModuleCast.
+		If toType.IsInterface AndAlso fromType.IsCOMObject Then Return True
 
 		If fromType Is GetType(System.Array) Then
 			' An Array argument is accepted when the target is related to IEnumerable in

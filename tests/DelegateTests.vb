@@ -29,6 +29,22 @@ Public Class DelegateTests
         Assert.Equal(New Integer() {2, 4}, DirectCast(result.GetValueRaw(), List(Of Integer)).ToArray())
     End Sub
 
+    ''' <summary>
+    ''' The procedure fits Sort(Comparison(Of T)), not the first candidate, Sort(IComparer(Of T));
+    ''' three strings fit no overload.
+    ''' </summary>
+    <Fact>
+    Public Sub LateBoundCallTriesEveryOverload()
+        Dim h As New Host()
+        Dim lt As INetType = h.Resolve("System.Collections.Generic.List`1[System.Int32]")
+        Dim list As INetBox = h.Box(New List(Of Integer) From {4, 9, 1, 7})
+        h.Invoke(lt, list, "Sort", 0, ProcedureBox(h, Function(a) CInt(a(1)) - CInt(a(0))))
+        Assert.Equal(New Integer() {9, 7, 4, 1}, DirectCast(list.GetValueRaw(), List(Of Integer)).ToArray())
+        Dim hint As Integer, ex As INetBox = Nothing
+        lt.InvokeMember(list, h.Context, "Sort", 0, {h.Box("a"), h.Box("b"), h.Box("c")}, Nothing, hint, ex)
+        Assert.IsType(Of MissingMethodException)(ex.GetValue())
+    End Sub
+
     <Fact>
     Public Sub ScriptProcedureExceptionGoesToThrowTerminatedException()
         Dim h As New Host()
