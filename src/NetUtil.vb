@@ -150,9 +150,8 @@ Public Class NetUtil
     End Property
 
     Public Function CompatibilityCheck(ByVal FendaLinBasicVersion As String) As Boolean Implements INetUtil.CompatibilityCheck
-        ' Compares as strings, not numbers, so callers must use the same zero-padded layout.
-        ' "10.40.002" passes and "10.39.999" fails.
-        Return FendaLinBasicVersion >= "10.40.001"
+        Dim v As System.Version = Nothing
+        Return System.Version.TryParse(FendaLinBasicVersion, v) AndAlso v >= New System.Version(10, 40, 1)
     End Function
 
     ''' <summary>
@@ -239,7 +238,8 @@ Public Class NetUtil
     Public Function ReferenceBetter(ByVal AssemblyName1 As String, ByVal AssemblyName2 As String) As Boolean Implements INetUtil.ReferenceBetter
         Dim _assembname As New AssemblyName(AssemblyName1)
         Dim _assembname2 As New AssemblyName(AssemblyName2)
-        Return _assembname.Version > _assembname2.Version
+        ' A name without a version is older than any versioned one.
+        Return _assembname.Version IsNot Nothing AndAlso _assembname.Version.CompareTo(_assembname2.Version) > 0
     End Function
 
     Public Function CreateNetDllName(ByVal ProjectPath As String, ByVal CompileId As String, ByVal LibName As String, ByVal References As String, ByVal WWVersion As String, ByVal EntryPoint As String, ByVal Debug As Boolean, ByVal CodeId As Integer) As INetDllName Implements INetUtil.CreateNetDllName

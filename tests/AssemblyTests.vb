@@ -26,6 +26,10 @@ Public Class AssemblyTests
         Assert.False(util.ReferenceMatch("System", "mscorlib"))
         Assert.True(util.ReferenceBetter("System, Version=4.0.0.0", "System, Version=2.0.0.0"))
         Assert.False(util.ReferenceBetter("System, Version=2.0.0.0", "System, Version=4.0.0.0"))
+        ' A name with no version is older than any versioned one.
+        Assert.True(util.ReferenceBetter("Foo, Version=1.0.0.0", "Foo"))
+        Assert.False(util.ReferenceBetter("Foo", "Foo, Version=1.0.0.0"))
+        Assert.False(util.ReferenceBetter("Foo", "Foo"))
     End Sub
 
     <Fact>

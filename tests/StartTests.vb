@@ -9,7 +9,12 @@ Public Class StartTests
         Dim h As New Host()
         Assert.Equal(AppDomain.CurrentDomain.FriendlyName, h.Factory.AppDomainName)
         Assert.Same(h.Factory, h.Util.CreateNetFactory("other"))
-        Assert.False(h.Util.CompatibilityCheck("10.39.999"))
+        For Each v As String In {"10.40.001", "10.40.002", "10.52.017", "11.00.000"}
+            Assert.True(h.Util.CompatibilityCheck(v), v)
+        Next
+        For Each v As String In {"10.40.000", "10.39.999", "9.99.999", ""}
+            Assert.False(h.Util.CompatibilityCheck(v), v)
+        Next
         h.Util.DisconnectNetFactory(h.Factory)
         Assert.Throws(Of KeyNotFoundException)(Sub() h.Util.DisconnectNetFactory(h.Factory))
         h.Util.AttachCallback(Nothing)
