@@ -833,8 +833,7 @@ Public Class NetContextImpl
   ''' Stops once Matches exceeds 1. A parent is asked only while Matches is at most 1, and its type
   ''' replaces the local one only when the running total is exactly one.
   ''' </summary>
-  Friend Function FindMemberNoCache(ByVal Name As String, ByVal ImportPrefixs As List(Of String), ByRef Matches As Integer) As Type
-    Dim t As Type = Nothing
+  Friend Function FindMemberNoCache(ByVal Name As String, ByVal ImportPrefixs As List(Of String), ByRef Matches As Integer, Optional ByVal t As Type = Nothing) As Type
     For pass As Integer = 0 To 1 ' look in System/Dynamic
       For Each ref As Reference In references_(pass)
         Dim assemb As Reflection.Assembly = ref.assemb
@@ -845,7 +844,7 @@ Public Class NetContextImpl
       If Matches > 1 Then Exit For
     Next
     If parentcontextimpl_ IsNot Nothing AndAlso Matches <= 1 Then
-      Dim t2 As Type = parentcontextimpl_.FindMemberNoCache(Name, ImportPrefixs, Matches)
+      Dim t2 As Type = parentcontextimpl_.FindMemberNoCache(Name, ImportPrefixs, Matches, t)
       If Matches = 1 AndAlso t2 IsNot Nothing Then t = t2
     End If
     Return t
@@ -871,7 +870,7 @@ Public Class NetContextImpl
       Dim t As Type = Nothing
       If Not String.IsNullOrEmpty(importprefix) AndAlso Not String.IsNullOrEmpty(typeName) Then
         t = FindType(assemb, importprefix + "." + typeName)
-        If t IsNot Nothing AndAlso AnyMember(t, memberName) Then
+        If t IsNot Nothing AndAlso t IsNot Type AndAlso AnyMember(t, memberName) Then
           Type = t
           Matches = Matches + 1
           ' A second match makes the name ambiguous: the type is cleared and the search stops.
@@ -888,7 +887,7 @@ Public Class NetContextImpl
           t = t2
           Dim importdefs_ As New ImportDefs("", False)
           Dim name2 As String = factoryimpl_.AdjustedTypeName(t, Nothing, importdefs_, True, True)
-          If StrComp(fullname, name2, CompareMethod.Text) = 0 AndAlso AnyMember(t, memberName) Then
+          If StrComp(fullname, name2, CompareMethod.Text) = 0 AndAlso t IsNot Type AndAlso AnyMember(t, memberName) Then
             Type = t
             Matches = Matches + 1
             If Matches = 2 Then Type = Nothing : Return
@@ -921,8 +920,7 @@ Public Class NetContextImpl
     Return t
   End Function
 
-  Private Function FindTypeNoCache(ByVal TypeName As String, ByVal ImportPrefixs As List(Of String), ByRef Matches As Integer) As Type
-    Dim t As Type = Nothing
+  Private Function FindTypeNoCache(ByVal TypeName As String, ByVal ImportPrefixs As List(Of String), ByRef Matches As Integer, Optional ByVal t As Type = Nothing) As Type
     For pass As Integer = 0 To 1
       For Each ref As Reference In references_(pass)
         Dim assemb As Reflection.Assembly = ref.assemb
@@ -933,7 +931,7 @@ Public Class NetContextImpl
       If Matches > 1 Then Exit For
     Next
     If parentcontextimpl_ IsNot Nothing AndAlso Matches <= 1 Then
-      Dim t2 As Type = parentcontextimpl_.FindTypeNoCache(TypeName, ImportPrefixs, Matches)
+      Dim t2 As Type = parentcontextimpl_.FindTypeNoCache(TypeName, ImportPrefixs, Matches, t)
       If Matches = 1 AndAlso t2 IsNot Nothing Then t = t2
     End If
     Return t
@@ -1353,6 +1351,7 @@ Public Class NetContextImpl
   ''' </summary>
   Public Sub AttachParent(ByVal ParentContextImpl As NetContextImpl)
     parentcontextimpl_ = ParentContextImpl
+    ClearCache()
 
   End Sub
 
@@ -1944,7 +1943,10 @@ Public Class NetContextImpl
     If InStr(Name, ":") <> 0 Then
       t = FindMember(Name, Matches)
     ElseIf Not Name.Contains("$FendaLin(") Then
-      If InStr(Name, "(Of ") <> 0 Then AdjustToNetTypeName(Name, AllImportPrefixs(True))
+      Dim proxies As Integer = 0
+      If InStr(Name, "(Of ") <> 0 Then AdjustToNetTypeName_(Name, AllImportPrefixs(True), False, proxies)
+      ' An argument that was made a proxy type was not found.
+      If proxies > 0 Then Return Nothing
       t = FindType(Name, Matches)
     Else
       Dim argrankl As New List(Of Integer)

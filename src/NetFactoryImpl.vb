@@ -1395,7 +1395,8 @@ Public Class NetFactoryImpl
 
     Friend Function IsTypeAllowed(type As Type) As Boolean
         ' ByRef types are judged by their element type, and proxy types always pass. Only public
-        ' top-level or public nested types that are not special-name reach the host check.
+        ' top-level or public nested types of visible outer types that are not special-name reach
+        ' the host check.
         If type.IsByRef Then
             type = type.GetElementType()
         End If
@@ -1406,7 +1407,7 @@ Public Class NetFactoryImpl
 
         If type.IsSpecialName Then Return False
         If type.IsNested Then
-            If Not type.IsNestedPublic Then Return False
+            If Not type.IsNestedPublic OrElse Not type.IsVisible Then Return False
         Else
             If Not type.IsPublic Then Return False
         End If

@@ -83,4 +83,52 @@ Public Class ContextTests
         h.Context.AddAssembly(0, 0, Nothing)
         Assert.Null(child.ResolveNetType("System.String", m))
     End Sub
+
+    <Fact>
+    Public Sub ChildAndParentHoldingOneAssemblyCountItsTypeOnce()
+        Dim h As New Host()
+        Dim m As Integer
+        Dim child As INetContext = h.Factory.CreateNetContext()
+        child.AddAssembly(0, 0, h.Factory.LoadAssembly("mscorlib"))
+        child.AttachParent(h.Context)
+        Assert.Equal("System.Version", child.ResolveNetType("System.Version", m).Name)
+        Assert.Equal(1, m)
+        Assert.Equal("System.Math", child.ResolveNetType("System.Math:Max", m).Name)
+        Assert.Equal(1, m)
+        ' Two types of one name, one from each, stay ambiguous.
+        h.Context.AddAssembly(0, 0, h.Factory.LoadAssembly("system.dll"))
+        h.Context.AddImport("System.Timers")
+        child.AddImport("System.Threading")
+        Assert.Null(child.ResolveNetType("Timer", m))
+        Assert.Equal(2, m)
+    End Sub
+
+    <Fact>
+    Public Sub DetachedChildForgetsItsParentsAnswers()
+        Dim h As New Host()
+        Dim m As Integer
+        Dim child As INetContext = h.Factory.CreateNetContext()
+        child.AttachParent(h.Context)
+        Assert.NotNull(child.ResolveNetType("System.Threading.Thread", m))
+        child.AttachParent(Nothing)
+        Assert.Null(child.ResolveNetType("System.Threading.Thread", m))
+        Assert.Equal(0, m)
+    End Sub
+
+    <Fact>
+    Public Sub NestedTypesOfHiddenTypesAreNotAllowed()
+        Dim h As New Host()
+        Assert.Null(h.Resolve("Mono.Math.BigInteger.Sign"))
+        Assert.NotNull(h.Resolve("System.Environment.SpecialFolder"))
+        Assert.NotNull(h.Resolve("System.Collections.Generic.Dictionary(Of System.String, System.Int32).KeyCollection"))
+        Assert.DoesNotContain("Mono O", Split(h.Context.NetNames(1, "", ""), Environment.NewLine))
+    End Sub
+
+    <Fact>
+    Public Sub GenericWithAnUnknownArgumentIsNotFound()
+        Dim h As New Host()
+        Dim m As Integer
+        Assert.Null(h.Context.ResolveNetType("System.Collections.Generic.List(Of NoSuchArgQx)", m))
+        Assert.Equal(0, m)
+    End Sub
 End Class
