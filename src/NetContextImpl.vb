@@ -525,12 +525,11 @@ Public Class NetContextImpl
                   If ems IsNot Nothing Then
                     For Each em As Reflection.MethodInfo In ems
                       If (Flags And &H100000) <> 0 Then
-                        ' 65536 is &H10000, the static bit. Extension methods are static, so
+                        ' The static bit &H10000 is added: extension methods are static, so
                         ' GetMemberName and GetPrototype would drop them under instance flags.
-                        ' This value also replaces every other flag bit for these entries.
-                        AddNetMemberPrototype(dict, importdefs, 65536, Prefix, em, False, em.DeclaringType, True)
+                        AddNetMemberPrototype(dict, importdefs, Flags Or &H10000, Prefix, em, False, em.DeclaringType, True)
                       Else
-                        AddNetMemberName(dict, importdefs, 65536, em, em.DeclaringType, True)
+                        AddNetMemberName(dict, importdefs, Flags Or &H10000, em, em.DeclaringType, True)
                       End If
                     Next
                   End If
@@ -1271,7 +1270,7 @@ Public Class NetContextImpl
 
   Private Function GetPrototype(ByVal importdefs As ImportDefs, ByVal c As Reflection.ConstructorInfo, ByVal abbrev As Boolean) As String
     Dim s As New StringBuilder
-    s.Append(c.DeclaringType.Name)
+    s.Append(Split(c.DeclaringType.Name, "`")(0))
     s.Append(GetPrototype(importdefs, c.GetParameters(), abbrev, False))
     Return s.ToString
   End Function
@@ -1617,7 +1616,11 @@ Public Class NetContextImpl
       ' arguments each in brackets, and any trailing ".Name" turned into "+Name" for a nested
       ' type. For example, "List(Of Foo).Enumerator" becomes "List`1+Enumerator[[<Foo's
       ' assembly-qualified name>]]".
+      ' That name is then resolved with the import prefixes and, on one match, replaced by the
+      ' type's FullName.
       prefix = TrimTab(Left(prefix, i - 1)) + "`" + CStr(rank) + Replace(TrimTab(Mid(prefix, pos)), ".", "+") + "[" + args + "]"
+      Dim matches As Integer = 0, gt As Type = FindTypeNoCache(prefix, importprefixs, matches)
+      If matches = 1 AndAlso gt IsNot Nothing Then prefix = gt.FullName
     End If
   End Sub
 
@@ -1658,6 +1661,7 @@ Public Class NetContextImpl
         Dim ax As Integer = InStr(Prefix, "|")
         If ax <> 0 Then
           Dim tny As String = Left(Prefix, ax - 1)
+          AdjustToNetTypeName(tny, imports_.Imps)
           Dim matches As Integer = 0
           Dim t As Type = FindTypeNoCache(tny, imports_.Imps, matches)
           If t Is Nothing Then Return ""
@@ -1665,7 +1669,7 @@ Public Class NetContextImpl
           Dim autoconvt As Boolean = (Flags And &H4000) = 0
           tny = factoryimpl_.AdjustedTypeName(t, Nothing, noimports, autoconvt, True)
           Dim tns As String = tny
-          ax = tns.LastIndexOf("."c)
+          ax = Left(tns, InStr(tns + "(", "(")).LastIndexOf("."c)
           If ax <> -1 Then tns = tns.Substring(ax + 1)
 
           Dim sb As New StringBuilder
@@ -1825,11 +1829,12 @@ Public Class NetContextImpl
           Return GetDocSummary(t.Assembly, "T:" + GetDocTypeName(t))
         End If
         Do
-          ' Searches t and then each base type for a member whose prototype, built with
-          ' extend=True, equals the text after "|".
+          ' Searches t and then each base type for a member whose prototype, built as operation 4
+          ' builds it (the static bit for a Shared method, no receiver dropped), equals the text
+          ' after "|".
           Dim ms As Reflection.MemberInfo() = t.GetMember(descr)
           For Each m As Reflection.MemberInfo In ms
-            If GetPrototype(imports__, 0, "", m, False, t, False, True) = paramprefix Then
+            If GetPrototype(imports__, If(TypeOf m Is Reflection.MethodInfo AndAlso DirectCast(m, Reflection.MethodInfo).IsStatic, &H10000, 0), "", m, False, t, False, False) = paramprefix Then
               Return GetDocSummary(m, t)
             End If
           Next
@@ -1894,7 +1899,7 @@ Public Class NetContextImpl
       Else
         If typeprefix Then
           s.AppendLine()
-          If Prefix.EndsWith("*") Then
+          If imports__.Imps(0).EndsWith("*") Then
             s.AppendLine("symbol_kind=Type")
           Else
             s.AppendLine("symbol_kind=Method")

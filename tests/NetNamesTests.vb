@@ -29,6 +29,7 @@ Public Class NetNamesTests
         Assert.Contains("StringBuilder.Append A", names)
         Assert.Contains("StringBuilder.Length B", names)
         Assert.Contains("Append A", Lines(h, 3 Or &H1000, "StringBuilder", "System.Text"))
+        Assert.Contains("Add A", Lines(h, 3 Or &H1000, "List(Of Int32)", "System.Collections.Generic"))
         names = Lines(h, 3 Or &H1000 Or &H10000, "String", "System")
         Assert.Contains("Empty B", names)
         Assert.DoesNotContain("Length B", names)
@@ -36,16 +37,23 @@ Public Class NetNamesTests
         Assert.Contains("Public Function Append(ByVal value As System.String) As StringBuilder", names)
         Assert.Contains("Public ReadOnly Property MaxCapacity As System.Int32", names)
         Assert.Equal({"StringBuilder.Append A", ""}, Lines(h, 4, "StringBuilder|Append", "System.Text"))
+        Assert.Contains("Add A", Lines(h, 4 Or &H1000, "List(Of Int32)|Add", "System.Collections.Generic"))
         names = Lines(h, 4 Or &H100000, "StringBuilder|Append", "System.Text")
         Assert.Contains("Append(ByVal value As System.String) As StringBuilder", names)
         Assert.All(names, Sub(n) Assert.True(n = "" OrElse n.StartsWith("Append(")))
         Assert.Contains("StringBuilder(ByVal capacity As System.Int32)", Lines(h, 4 Or &H110000, "StringBuilder|", "System.Text"))
+        Assert.Contains("List(ByVal capacity As System.Int32)", Lines(h, 4 Or &H110000, "System.Collections.Generic.List(Of Int32)|", ""))
         Assert.Equal({"List(Of T)", ""}, Lines(h, 4, "List*", "System.Collections.Generic"))
         h.Context.AddAssembly(0, 0, h.Factory.LoadAssembly("System.Core"))
         Assert.Contains("Where R", Lines(h, 3 Or &H1000, "System.Collections.Generic.List(Of System.Int32)", "System.Linq"))
+        ' Extension entries of operation 4 keep the other flag bits.
+        Assert.Contains("Contains R", Lines(h, 4 Or &H1000, "System.Collections.Generic.List(Of Char)|Contains", "System.Linq"))
+        Assert.Contains(Lines(h, 4 Or &H300000, "System.Collections.Generic.List(Of Char)|Contains", "System.Linq"), Function(n) n.StartsWith("Public Function Contains(ByVal value As "))
         names = Lines(h, 13 Or &H100000, "StringBuilder|Append", "System.Text")
         Assert.Equal({"", "symbol_kind=Method", "symbol_name=Append"}, names.Take(3))
         Assert.Contains("*member=Append(ByVal value As System.String) As StringBuilder", names)
+        Assert.Equal("symbol_kind=Method", Lines(h, 13, "Version|ToString*", "System")(1))
+        Assert.Equal({"", "symbol_kind=Type", "symbol_name=Action"}, Lines(h, 13, "Action*", "System").Take(3))
     End Sub
 
     <Fact>
@@ -68,6 +76,8 @@ Public Class NetNamesTests
         Assert.Contains("*members=Monday As Integer", names)
         Assert.Equal({"", "symbol_kind=Namespace", "symbol_name=IO", "type_name=System.IO", ""}, Lines(h, 11, "IO", "System"))
         Assert.Equal({"", "symbol_kind=Type", "symbol_name=StringBuilder", "type_name=System.Text.StringBuilder", ""}, Lines(h, 11, "StringBuilder", "System.Text"))
+        names = Lines(h, 11, "Dictionary(Of String, Version)|", "System.Collections.Generic" & vbCrLf & "System")
+        Assert.StartsWith("symbol_name=Dictionary(Of ", names(2))
     End Sub
 
     <Fact>
@@ -75,11 +85,20 @@ Public Class NetNamesTests
         Dim h As New Host()
         h.Context.AddAssembly(0, 1, h.Factory.LoadAssembly("FendaLinHostStandIn"))
         Dim xml As String = IO.Path.ChangeExtension(GetType(HostCallback).Assembly.Location, ".xml")
-        IO.File.WriteAllText(xml, "<doc><members><member name=""T:FendaLin.Host.HostCallback""><summary>The   host's" & vbCrLf & "  callback.</summary></member></members></doc>")
+        IO.File.WriteAllText(xml, "<doc><members><member name=""T:FendaLin.Host.HostCallback""><summary>The   host's" & vbCrLf & "  callback.</summary></member>" &
+                             "<member name=""M:FendaLin.Host.HostCallback.NameVT(System.Int32,System.String)""><summary>Names.</summary></member></members></doc>")
+        Dim xml2 As String = IO.Path.ChangeExtension(GetType(NetUtil).Assembly.Location, ".xml")
+        IO.File.WriteAllText(xml2, "<doc><members><member name=""M:FendaLin.Basic._Debug.Print(System.Object[])""><summary>Prints.</summary></member></members></doc>")
         Try
             Assert.Equal("The host's callback.", h.Context.NetNames(5 Or &H1000000, "HostCallback", "FendaLin.Host"))
+            ' A member is asked for with the prototype that operation 4 wrote for it.
+            Dim proto As String = Lines(h, 4 Or &H100000, "HostCallback|NameVT", "FendaLin.Host")(0)
+            Assert.Equal("Names.", h.Context.NetNames(5 Or &H1000000, "HostCallback|" & proto, "FendaLin.Host"))
+            proto = Lines(h, 4 Or &H110000, "FendaLin.Basic._Debug|Print", "")(0)
+            Assert.Equal("Prints.", h.Context.NetNames(5 Or &H1000000, "FendaLin.Basic._Debug|" & proto, ""))
         Finally
             IO.File.Delete(xml)
+            IO.File.Delete(xml2)
         End Try
     End Sub
 
