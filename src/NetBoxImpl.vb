@@ -92,7 +92,7 @@ Public Class NetBoxImpl
 
     ''' <summary>
     ''' The operand an operator sees: this box's own value of Nothing, or a missing argument box,
-    ''' is a null nullable and reaches Util as NullableNothing; an argument box holding Nothing
+    ''' is a null nullable, given as NullableNothing (see Lifted); an argument box holding Nothing
     ''' (the host's Nothing) passes Nothing.
     ''' </summary>
     Private Shared Function OpValue(ByVal boximpl As NetBoxImpl, ByVal self As Boolean) As Object
@@ -106,6 +106,17 @@ Public Class NetBoxImpl
     Private Shared Function OpResult(ByVal result As Object) As Object
         If result Is Util.NullableNothing Then Return Nothing
         Return result
+    End Function
+
+    ''' <summary>
+    ''' Lifted as Visual Basic's operators on nullables: with a null operand, True where the
+    ''' operator lifts (its result is then Nothing); otherwise the marker becomes plain Nothing.
+    ''' </summary>
+    Private Shared Function Lifted(ByVal lifts As Boolean, ByRef obj1 As Object, ByRef obj2 As Object) As Boolean
+        If obj1 IsNot Util.NullableNothing AndAlso obj2 IsNot Util.NullableNothing Then Return False
+        If lifts Then Return True
+        obj1 = OpResult(obj1) : obj2 = OpResult(obj2)
+        Return False
     End Function
 
     Public Function GetValue() As Object
@@ -148,21 +159,29 @@ Public Class NetBoxImpl
         Return DirectCast(value_, Array).GetUpperBound(I - 1)
     End Function
 
+    ''' <summary>
+    ''' A null value gives Nothing but from Not (12) and TypeName (23), which take the marker.
+    ''' </summary>
     Public Function ExecMonadicOp(ByVal Opnum As Short) As NetBoxImpl
+        If value_ Is Nothing AndAlso Opnum <> 12 AndAlso Opnum <> 23 Then Return Nothing
         Return factoryimpl_.CreateBoxImpl(OpResult(monadicops_(Opnum)(OpValue(Me, True))))
     End Function
 
     Public Function ExecDyadicOp(ByVal Opnum As Short, ByVal boximpl As NetBoxImpl) As NetBoxImpl
-        Return factoryimpl_.CreateBoxImpl(OpResult(dyadicops_(Opnum)(OpValue(Me, True), OpValue(boximpl, False))))
+        Dim obj1 As Object = OpValue(Me, True), obj2 As Object = OpValue(boximpl, False)
+        If Lifted(Opnum < 20, obj1, obj2) Then Return Nothing
+        Return factoryimpl_.CreateBoxImpl(OpResult(dyadicops_(Opnum)(obj1, obj2)))
     End Function
 
     Public Function ExecBooleanOp(ByVal Opnum As Short, ByVal boximpl As NetBoxImpl) As Boolean
-        Return CBool(dyadicops_(Opnum)(OpValue(Me, True), OpValue(boximpl, False)))
+        Dim obj1 As Object = OpValue(Me, True), obj2 As Object = OpValue(boximpl, False)
+        If Lifted(Opnum < 20, obj1, obj2) Then Return False
+        Return CBool(dyadicops_(Opnum)(obj1, obj2))
     End Function
 
     Public Sub ExecAssignOp(ByVal Opnum As Short, ByVal boximpl As NetBoxImpl)
-        Dim obj1 As Object = OpValue(Me, True)
-        Util.SetOp_(Opnum, obj1, OpValue(boximpl, False))
+        Dim obj1 As Object = OpValue(Me, True), obj2 As Object = OpValue(boximpl, False)
+        If Lifted(Opnum >= 3 AndAlso Opnum <= 10, obj1, obj2) Then obj1 = Nothing Else Util.SetOp_(Opnum, obj1, obj2)
         value_ = OpResult(obj1)
     End Sub
 

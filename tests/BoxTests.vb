@@ -140,16 +140,25 @@ Public Class BoxTests
         Assert.True(seven.IsNothing())
     End Sub
 
-    ' A null nullable (a box of Nothing, or no argument box) reaches Util as its marker, while
-    ' the host's Nothing argument stays Nothing.
+    ' A null nullable (a box of Nothing, or no argument box) reaches Not and TypeName as its
+    ' marker; the other operators lift as Visual Basic's do: up to Xor they give Nothing, and &,
+    ' Is, IsNot, Like and &= read it as Nothing. The host's Nothing argument stays Nothing.
     <Fact>
     Public Sub NullNullableReachesOperatorsAsItsMarker()
         Dim h As New Host()
         Dim none As INetBox = h.Factory.CreateBox()
         Assert.Null(none.ExecMonadicOp(12))
         Assert.Equal("Nothing", none.ExecMonadicOp(23).GetValue())
+        Assert.Null(none.ExecMonadicOp(11))
+        Assert.Null(h.Box(2).ExecDyadicOp(1, Nothing))
+        Assert.False(none.ExecBooleanOp(11, h.Box(2)))
+        Assert.Equal("x", none.ExecDyadicOp(20, h.Box("x")).GetValue())
         Assert.True(h.Box(New Integer() {}).ExecBooleanOp(21, h.Factory.CreateBox()))
-        Assert.False(h.Box(New Integer() {}).ExecBooleanOp(21, Nothing))
+        Assert.True(h.Box(New Integer() {}).ExecBooleanOp(21, Nothing))
+        none.ExecAssignOp(3, h.Box(2))
+        Assert.True(none.IsNothing())
+        none.ExecAssignOp(11, h.Box("x"))
+        Assert.Equal("x", none.GetValue())
     End Sub
 
     ' The Dynamic members on a dynamic structure and on the dynamic view of a .NET structure.
