@@ -775,7 +775,7 @@ Public Class NetFactoryImpl
 
         ' Generic names drop the backtick and arity and list their arguments in Visual Basic form.
         ' For example, List`1[[System.Int32, ...]] becomes System.Collections.Generic.List(Of
-        ' System.Int32) when no alias is applied. Text between the arity and the first "[" names a
+        ' System.Int32) when no alias is applied. Text after the arity, up to any "[", names a
         ' nested type and is kept, with "+" turned into ".".
         Dim backp As Integer = InStr(name, "`")
 
@@ -789,9 +789,7 @@ Public Class NetFactoryImpl
             Dim suffix As String = ""
             Dim p As Integer = InStr(i, name, "[")
 
-            If p > 0 Then
-                suffix = Replace(Mid(name, i, p - i), "+", ".")
-            End If
+            suffix = Replace(If(p > 0, Mid(name, i, p - i), Mid(name, i)), "+", ".")
 
             name = Left(name, backp - 1)
 
@@ -1286,7 +1284,7 @@ Public Class NetFactoryImpl
         For Each p In t.GetProperties()
             Dim m = p.GetGetMethod()
 
-            If Not m.IsStatic AndAlso m.IsPublic AndAlso Not p.IsSpecialName AndAlso
+            If m IsNot Nothing AndAlso Not m.IsStatic AndAlso m.IsPublic AndAlso Not p.IsSpecialName AndAlso
                     p.GetIndexParameters().Length = 0 AndAlso IsMemberAllowed(t, p) Then
                 If sb.Length > 0 Then
                     sb.Append(" ")

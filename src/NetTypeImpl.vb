@@ -346,7 +346,7 @@ Imports Microsoft.VisualBasic.CompilerServices
     End Function
 
     ''' <summary>
-    ''' Computed once on first use, with -1 meaning not yet computed. A reference type reports its
+    ''' Computed on first use, with -1 meaning not yet computed. A reference type reports its
     ''' own vt, except Object, which reports 0. A non-nullable value type reports 0, and Nullable(Of
     ''' T) reports T's vt.
     ''' </summary>
@@ -416,6 +416,7 @@ Imports Microsoft.VisualBasic.CompilerServices
     Public Sub SetTypeDesc(ByVal TypeDesc As Integer)
         '12/2011 allow runtime to specify callback
         vt_ = (vt_ And &HFFF00000) Or (TypeDesc And &HFFFFF)
+        nullablevt_ = -1
     End Sub
 
     Public ReadOnly Property Createable() As Boolean
@@ -1374,8 +1375,8 @@ Imports Microsoft.VisualBasic.CompilerServices
     Public Sub WrapAsNullable(ByVal boximpl As NetBoxImpl)
         Dim value As Object = NetBoxImpl.Value(boximpl)
         ' Calls the Nullable(Of T) constructor with the current value. The box then holds the
-        ' wrapped value.
-        value = type_.InvokeMember("", Reflection.BindingFlags.CreateInstance, Nothing, Nothing, New Object() {value})
+        ' wrapped value; Nothing stays Nothing.
+        If value IsNot Nothing Then value = type_.InvokeMember("", Reflection.BindingFlags.CreateInstance, Nothing, Nothing, New Object() {value})
         boximpl.SetValue(value)
     End Sub
 

@@ -176,5 +176,18 @@ Public Class BoxTests
         Dim view As INetBox = h.Invoke(de, Nothing, "", 32, h.Box("k"), h.Box("v")).GetDynamic()
         Assert.True(view.IsDynamic())
         Assert.Equal("v", view.GetDynamicField("Value").GetValue())
+        Assert.Equal("{A=5}", h.Box(New WithWriteOnly With {.A = 5}).GetDynamic().Formatted())
     End Sub
+
+    ''' <summary>
+    ''' A structure with a write-only property, which its dynamic view leaves out.
+    ''' </summary>
+    Private Structure WithWriteOnly
+        Public A As Integer
+
+        Public WriteOnly Property B As Integer
+            Set(ByVal value As Integer)
+            End Set
+        End Property
+    End Structure
 End Class
