@@ -17,8 +17,8 @@ Public Class CompileTests
 
     Private ReadOnly Files() As String = {"a.vb", "b.vb"}
 
-    Private Function Name(entry As String, debug As Boolean) As INetDllName
-        Return h.Util.CreateNetDllName(path, Guid.NewGuid().ToString("N"), "CompileTest", "Imports System" & vbCrLf, "10.40.002", entry, debug, 7)
+    Private Function Name(entry As String, debug As Boolean, Optional references As String = "") As INetDllName
+        Return h.Util.CreateNetDllName(path, Guid.NewGuid().ToString("N"), "CompileTest", "Imports System" & vbCrLf & references, "10.40.002", entry, debug, 7)
     End Function
 
     <Fact>
@@ -44,6 +44,15 @@ Public Class CompileTests
         Dim msg As String = h.Util.Compile(dn, Sources("Foo()"), Files)
         Assert.StartsWith(":VB.NET:" & path & ">b.vb#3, Col=5, Num=BC30451, Msg='Foo' is not declared.", msg)
         Assert.False(h.Util.CompiledDllExists(dn))
+        msg = h.Util.Compile(Name("Main", False), Sources(StrDup(8, vbLf) & "Dim x As Integer = Foo()"), Files)
+        Assert.StartsWith(":VB.NET:" & path & ">b.vb#11, Col=20, Num=BC30451,", msg)
+    End Sub
+
+    ' vbc names no place for a library it cannot find.
+    <Fact>
+    Public Sub CompileErrorWithoutPlaceGivesItsNumberAndText()
+        Dim dn As INetDllName = Name("Main", False, "/no/such/Lib.dll|x" & vbCrLf)
+        Assert.Equal(":VB.NET:" & path & ">#0, Col=0, Num=BC2017, Msg=could not find library '/no/such/Lib.dll'", h.Util.Compile(dn, Sources(""), Files))
     End Sub
 
     <Fact>
