@@ -119,8 +119,8 @@ Public Class NetContextImpl
               ' One slot longer than pts; slot 0 holds the extension's declared receiver type. An
               ' empty pts gives a one-element array. pts must not be Nothing.
               Dim newpts(UBound(pts) + 1) As Type
-              newpts(0) = Extm.GetParameters()(0).ParameterType
               Dim eps() As Reflection.ParameterInfo = Extm.GetParameters()
+              newpts(0) = eps(0).ParameterType
               For i As Integer = 1 To UBound(newpts)
                 newpts(i) = pts(i - 1)
                 ' A ByRef parameter needs a ByRef type in the lookup signature, as for other methods.
