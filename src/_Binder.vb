@@ -240,19 +240,18 @@ Friend Class _Binder : Inherits Binder
 							   ByVal culture As System.Globalization.CultureInfo) As Boolean
 		Dim i As Integer
 
-		Dim types(params.Length - 1) As Type
-		For i = 0 To params.Length - 1
+		' One type per given argument: CoerceTypes drops the trailing optional parameters left out.
+		Dim types(args.Length - 1) As Type
+		For i = 0 To args.Length - 1
 			' A Nothing argument leaves its type entry as Nothing.
 			If args(i) IsNot Nothing Then types(i) = args(i).GetType()
 		Next
 
 		If Not CoerceTypes(params, types) Then Return False
 
-		' Convert argument value to parameter type
-		i = 0
-		For Each param As ParameterInfo In params
-			args(i) = CoerceArg(args(i), param.ParameterType, culture)
-			i += 1
+		' Convert the given argument values to their parameter types
+		For i = 0 To args.Length - 1
+			args(i) = CoerceArg(args(i), params(i).ParameterType, culture)
 		Next
 
 		Return True

@@ -20,6 +20,14 @@ Public Class CallSample
         a *= 2
     End Sub
 
+    Public Function Opt(ByVal a As String) As String
+        Return "s:" & a
+    End Function
+
+    Public Function Opt(ByVal a As Integer, Optional ByVal b As Integer = 5) As String
+        Return "o:" & a & "," & b
+    End Function
+
     Public Function Sum(ByVal ParamArray xs() As Integer) As Integer
         Dim s As Integer
         For Each x As Integer In xs
@@ -90,6 +98,22 @@ Public Class CallTests
         sbt.InvokeMember(sb, h.Context, "Append", 0, {h.Box("y")}, Nothing, hint, ex)
         Assert.Null(ex)
         Assert.Equal("abcxy", sb.GetValue().ToString())
+    End Sub
+
+    ''' <summary>
+    ''' A candidate that needs a conversion binds with its trailing optional parameter left out;
+    ''' an argument that fits no candidate comes back as MissingMethodException in Ex.
+    ''' </summary>
+    <Fact>
+    Public Sub LateBoundConversionLeavesOutOptionalParameters()
+        Dim h As New Host()
+        Dim st = WithSample(h)
+        Dim s = h.Invoke(st, Nothing, "", 32)
+        Assert.Equal("o:3,5", h.Invoke(st, s, "Opt", 0, h.Box(3.0)).GetValue())
+        Dim hint As Integer, ex As INetBox = Nothing
+        Assert.Null(st.InvokeMember(s, h.Context, "Opt", 0, {h.Box(New Version(1, 2))}, Nothing, hint, ex))
+        Assert.IsType(Of MissingMethodException)(ex.GetValue())
+        Assert.Equal("bc", h.Invoke(h.Resolve("System.String"), h.Box("abcdef"), "Substring", 0, h.Box(1.0), h.Box(2.0)).GetValue())
     End Sub
 
     ''' <summary>
