@@ -48,6 +48,7 @@ Public Class ImportDefs
 		If Not String.IsNullOrEmpty(import) Then
 			If IsAnAlias(import) Then
 				aliases_.Add(import)
+				revaliases_ = Nothing
 			Else
 				If Not Imps.Exists(Function(value As String) As Boolean
 															Return (String.Compare(value, import, True) = 0)
@@ -83,10 +84,10 @@ Public Class ImportDefs
 		Dim nameParentClass As String = name
 		For Each import As String In imps_
 			If Not String.IsNullOrEmpty(import) Then
-				' Appending "." to both sides makes "System.Text" match "System.Text.Encoding"
-				' (giving "Encoding") but not "System.TextX". The shortest suffix across all
-				' imports wins.
-				If String.Compare(Left(name, import.Length) & ".", import & ".", True) = 0 Then
+				' The import and a "." must start the name, so "System.Text" matches
+				' "System.Text.Encoding" (giving "Encoding") but not "System.TextX.Encoding". The
+				' shortest suffix across all imports wins.
+				If String.Compare(Left(name, import.Length + 1), import & ".", True) = 0 Then
 					Dim suffix As String = Mid(name, import.Length + 2)
 					If Not String.IsNullOrEmpty(suffix) Then
 						If suffix.Length < nameParentClass.Length Then

@@ -32,7 +32,9 @@ Public Class NetContext
     End Function
 
     Public Sub AttachParent(ByVal ParentContext As INetContext) Implements INetContext.AttachParent
-        ' Clearing first means a Nothing argument detaches any previous parent.
+        ' Clearing first means a Nothing argument detaches any previous parent, and a subscription
+        ' to its notifications.
+        If parentcontext_ IsNot Nothing Then RemoveHandler parentcontext_.Changed, AddressOf ParentChanged
         parentcontext_ = Nothing
         If ParentContext IsNot Nothing Then
             ' CType throws InvalidCastException if the parent is not a NetContext.

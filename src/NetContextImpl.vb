@@ -51,11 +51,13 @@ Public Class NetContextImpl
   End Sub
 
   ''' <summary>
-  ''' globalfindmembercache_ is not cleared here; FindMember resets it when the prefix list changes.
+  ''' globalfindmembercache_ is cleared here too; FindMember also resets it when the prefix list
+  ''' changes.
   ''' </summary>
   Friend Sub ClearCache()
     findtypecache_.Clear()
     findmembercache_.Clear()
+    globalfindmembercache_.Clear()
     findextendcache_.Clear()
     validationcache_.Clear()
     allowedtypecache_.Clear()
@@ -777,6 +779,7 @@ Public Class NetContextImpl
     If findmembercache_.TryGetValue(Name, t) Then
       If t Is GetType(Void) Then
         Matches = 2
+        t = Nothing
       ElseIf t IsNot Nothing Then
         Matches = Matches + 1
       End If
@@ -812,6 +815,7 @@ Public Class NetContextImpl
     If globalfindmembercache_.TryGetValue(Name, t) Then
       If t Is GetType(Void) Then
         Matches = 2
+        t = Nothing
       ElseIf t IsNot Nothing Then
         Matches = Matches + 1
       End If
@@ -1136,7 +1140,7 @@ Public Class NetContextImpl
   Public Function GetDocFile(ByVal assemb As Reflection.Assembly) As String
     Dim Path As String = IO.Path.GetDirectoryName(assemb.Location)
     Dim name As String = IO.Path.GetFileNameWithoutExtension(assemb.Location) + ".xml"
-    Dim progfiles As String = Environment.GetEnvironmentVariable("Program Files")
+    Dim progfiles As String = Environment.GetEnvironmentVariable("ProgramFiles")
     For pass As Integer = 0 To 8
       Select Case pass
         Case 1 : Path = CurDir()
@@ -1202,9 +1206,15 @@ Public Class NetContextImpl
           ' A file that fails to load yields no summary and leaves the cached document as it was.
           Return Nothing
         End Try
+      Else
+        ' No documentation file: the assembly is cached with no document, so another
+        ' assembly's document is not searched and the files are not probed again.
+        docassembcache_ = assemb
+        docxdoccache_ = Nothing
+        xdoc = Nothing
       End If
-      If xdoc Is Nothing Then Return Nothing
     End If
+    If xdoc Is Nothing Then Return Nothing
     Dim n As XmlNode = xdoc.SelectSingleNode("doc/members/member[@name='" + key + "']/summary")
     If n Is Nothing Then Return Nothing
     Dim summary As String = n.InnerText
@@ -1254,7 +1264,7 @@ Public Class NetContextImpl
       Case MemberTypes.Method
         Dim member As Reflection.MethodInfo = DirectCast(m, Reflection.MethodInfo)
         If member.IsStatic <> ((flags And &H10000) <> 0) Then Return Nothing
-        If needparams AndAlso member.GetParameters().Length <= 0 AndAlso member.ReturnType Is Nothing AndAlso Not member.ReturnType.IsArray Then Return Nothing
+        If needparams AndAlso member.GetParameters().Length <= 0 AndAlso (member.ReturnType Is Nothing OrElse Not member.ReturnType.IsArray) Then Return Nothing
         If Not IsMethodVisible(member, t) Then Return Nothing
         prototype = GetPrototype(importdefs, m.Name, member, abbrev, extend)
       Case MemberTypes.Field
@@ -1388,6 +1398,11 @@ Public Class NetContextImpl
     Dim wasanypathbasedassemblies As Boolean = AnyPathBasedAssemblies()
     Dim wasnonempty As Boolean
     If reference.reference IsNot Nothing Then
+      ' A dynamic (User=2) path goes into list 1 as a dynamic entry, as an assembly does below.
+      If User = 2 Then
+        User = 1
+        If firstdyn_ = Integer.MaxValue Then firstdyn_ = references_(1).Count
+      End If
       wasnonempty = references_(User).Count = 0
       references_(User).Add(reference)
     ElseIf reference.assemb IsNot Nothing Then
@@ -1748,7 +1763,7 @@ Public Class NetContextImpl
                   Dim e As Reflection.EventInfo = DirectCast(minfo, System.Reflection.EventInfo)
                   If e.IsSpecialName Then Continue For
                   Dim m As Reflection.MethodInfo = e.EventHandlerType.GetMethod("Invoke")
-                  Dim accessor As String = If(tname = "Module" Or Not m.IsStatic, "", "Shared ")
+                  Dim accessor As String = If(tname = "Module" Or Not e.GetAddMethod(True).IsStatic, "", "Shared ")
                   events.AppendLine("*events=" + accessor + GetPrototype(imports_, e.Name, m, False, False))
               End Select
             Next

@@ -37,12 +37,14 @@ Public Class ContextTests
         Assert.Single(Split(ctx.NetNames(7, "", ""), Environment.NewLine), Function(n) n <> "")
         ctx.AddAssembly(0, 0, h.Factory.LoadAssembly("system.dll"))
         ctx.AddAssembly(0, 1, h.Box("Missing.Ref"))
+        ctx.AddAssembly(0, 2, h.Box("Dynamic.Ref"))
         ctx.AddAssembly(0, 2, h.Factory.LoadAssembly("FendaLinHostStandIn"))
         Assert.NotNull(ctx.ResolveNetType("FendaLin.Host.HostCallback", m))
         ' Clearing the dynamic tail keeps the user list; clearing the system list keeps Sys=1 entries.
         ctx.AddAssembly(0, 2, Nothing)
         Assert.Null(ctx.ResolveNetType("FendaLin.Host.HostCallback", m))
         Assert.Contains("!Missing.Ref", ctx.NetNames(9, "", ""))
+        Assert.DoesNotContain("!Dynamic.Ref", ctx.NetNames(9, "", ""))
         ctx.AddAssembly(0, 1, Nothing)
         Assert.DoesNotContain("!Missing.Ref", ctx.NetNames(9, "", ""))
         ctx.AddAssembly(0, 0, Nothing)
@@ -101,6 +103,24 @@ Public Class ContextTests
         child.AddImport("System.Threading")
         Assert.Null(child.ResolveNetType("Timer", m))
         Assert.Equal(2, m)
+    End Sub
+
+    <Fact>
+    Public Sub ChildAttachedElsewhereNoLongerHearsItsOldParent()
+        Dim h As New Host()
+        Dim m As Integer
+        Dim child As INetContext = h.Factory.CreateNetContext()
+        Dim other As INetContext = h.Factory.CreateNetContext()
+        other.AddAssembly(0, 0, h.Factory.LoadAssembly("mscorlib"))
+        other.AddImport("System.Text")
+        child.AttachParent(h.Context)
+        child.NotifyParent(True)
+        child.AttachParent(other)
+        Assert.NotNull(child.ResolveNetType("StringBuilder", m))
+        other.AddImport("")
+        ' Listening to neither parent, the child answers from its cache when the old one changes.
+        h.Context.AddImport("*")
+        Assert.NotNull(child.ResolveNetType("StringBuilder", m))
     End Sub
 
     <Fact>

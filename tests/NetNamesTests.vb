@@ -65,6 +65,8 @@ Public Class NetNamesTests
         Assert.Equal("StringBuilder H", h.Context.NetNames(5, "StringBuilder", "System.Text"))
         Assert.Equal(GetType(Text.StringBuilder).AssemblyQualifiedName & " H", h.Context.NetNames(5 Or &H2000, "StringBuilder", "System.Text"))
         Assert.Equal("Math H", h.Context.NetNames(5, ":Max", "System.Math" & vbCrLf & "System"))
+        ' An import is not matched by a name that merely starts with its letters.
+        Assert.Equal("System.Text.StringBuilder H", h.Context.NetNames(5, "System.Text.StringBuilder", "System.Text.StringBuild"))
         Dim names As String() = Lines(h, 7, "", "")
         Assert.Equal(3, names.Length)
         Assert.StartsWith("mscorlib, Version=", names(0))
@@ -100,6 +102,22 @@ Public Class NetNamesTests
             IO.File.Delete(xml)
             IO.File.Delete(xml2)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' A cached Type:Member answer: an ambiguous one stays empty, and one found before an assembly
+    ''' came in is looked up again.
+    ''' </summary>
+    <Fact>
+    Public Sub MemberLookupAnswersFromItsCacheOnlyWhatStillHolds()
+        Dim h As New Host()
+        For pass As Integer = 1 To 2
+            Assert.Equal("", h.Context.NetNames(5, ":MaxValue", "System.Int32" & vbCrLf & "System.Int64"))
+        Next
+        Dim ctx As INetContext = h.Factory.CreateNetContext()
+        Assert.Equal("", ctx.NetNames(5, ":Max", "System.Math"))
+        ctx.AddAssembly(0, 0, h.Factory.LoadAssembly("mscorlib"))
+        Assert.Equal("System.Math H", ctx.NetNames(5, ":Max", "System.Math"))
     End Sub
 
     <Fact>
