@@ -55,11 +55,12 @@ Public Class NetFactory
 	End Property
 
 	''' <summary>
-	''' A non-Nothing callback attaches a new ComCallbackImpl. Nothing detaches the current one,
-	''' and does nothing if none is attached.
+	''' A non-Nothing callback attaches a new ComCallbackImpl, detaching any previous one. Nothing
+	''' detaches the current one, and does nothing if none is attached.
 	''' </summary>
 	Public Sub AttachCallback(ByVal Callback As ICOMCallback) Implements INetFactory.AttachCallback
 		If Not (Callback Is Nothing) Then
+			If Not (callback_ Is Nothing) Then callback_.Detach()
 			Dim callbackimp As New ComCallbackImpl(factoryimpl_)
 			callback_ = New ComCallback(Callback)
 			callbackimp.AttachCallback(callback_)

@@ -439,12 +439,13 @@ Public Class NetMemberImpl
                         val = TryCast(obj, System.ValueType)
 
                         ' Invoking on the boxed value type changes the boxed copy. SetValue
-                        ' stores that box back so changes to the structure are kept.
+                        ' stores that box back so changes to the structure are kept, unless it
+                        ' is the copy an intermediate member gave, which the box does not hold.
                         If (val Is Nothing) Then
                             retval = mi.Invoke(obj, BindingFlags.Default, typebinder, Values, Nothing)
                         Else
                             retval = mi.Invoke(val, BindingFlags.Default, typebinder, Values, Nothing)
-                            boximpl.SetValue(obj)
+                            If memberinfo1_ Is Nothing Then boximpl.SetValue(obj)
                         End If
 
                         ' Only results declared as Object are checked by IsResultAllowed at
@@ -512,7 +513,7 @@ Public Class NetMemberImpl
                             fi.SetValue(obj, Values(0), BindingFlags.Default, typebinder, Nothing)
                         Else
                             fi.SetValue(val, Values(0), BindingFlags.Default, typebinder, Nothing)
-                            boximpl.SetValue(obj)
+                            If memberinfo1_ Is Nothing Then boximpl.SetValue(obj)
                         End If
                     Else
                         retval = fi.GetValue(obj)

@@ -865,8 +865,8 @@ Imports Microsoft.VisualBasic.CompilerServices
 
     Friend Shared Function RequiresParams(ByVal mi As MemberInfo, ByVal pis As ParameterInfo(), ByVal [extension] As Boolean) As Boolean
         Dim n As Integer = If([extension], 1, 0)
-        If pis Is Nothing OrElse pis.Length < n Then Return False 'Impossible for the extension method to have nothing, but in case of error
-        If n = pis.Length AndAlso IsParamArray(mi) Then Return False
+        If pis Is Nothing OrElse pis.Length <= n Then Return False 'No parameter past an extension method's receiver
+        If n = UBound(pis) AndAlso IsParamArray(mi) Then Return False
         Return Not pis(n).IsOptional
     End Function
 

@@ -161,6 +161,8 @@ Public Class NetUtil
     ''' </summary>
     Public Sub AttachCallback(ByVal Callback As ICOMCallback) Implements INetUtil.AttachCallback
         If Not Callback Is Nothing Then
+            ' Unhooked first, so a second callback leaves the resolver hooked once.
+            RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveAssembly
             AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveAssembly
             Dim factoryimpl As New NetFactoryImpl()
             factory_ = DirectCast(NetFactory.Wrap(factoryimpl), NetFactory)

@@ -159,10 +159,10 @@ Friend Class _Binder
         ByVal culture As System.Globalization.CultureInfo _
     ) As Boolean
 
-        Dim argTypes(params.Length - 1) As Type, i As Integer, param As ParameterInfo
+        Dim argTypes(args.Length - 1) As Type, i As Integer, param As ParameterInfo
 
-        ' start by working out the types
-        For i = 0 To params.Length - 1
+        ' start by working out the types, one per given argument, so a count mismatch fails
+        For i = 0 To args.Length - 1
             ' A Nothing argument leaves its slot Nothing, which IsTypeCompatible accepts only for
             ' reference-type or Object parameters.
             If args(i) Is Nothing = False Then
@@ -207,11 +207,10 @@ Friend Class _Binder
         Dim param As ParameterInfo
         Dim i As Integer = 0
         For Each param In params
-            ' A type mismatch throws InvalidCastException instead of returning False, so the
-            ' caller sees that exception in place of the original binding failure. False comes
-            ' only from a count mismatch.
+            ' A type mismatch returns False, as a count mismatch does, so the caller reports no
+            ' match or the original binding failure.
             If IsTypeCompatible(param.ParameterType, types(i)) = False Then
-                Throw New InvalidCastException
+                Return False
             End If
             i += 1
         Next

@@ -166,11 +166,12 @@ Friend Class _Binder : Inherits Binder
 
 	End Try
 
-	' Script callbacks arrive typed as _Delegate. For each candidate, substitute the
-	' candidate's own delegate parameter types in those positions and try that candidate
-	' alone.
+	' Script callbacks arrive typed as _Delegate. For each candidate with a parameter for every
+	' type, substitute the candidate's own delegate parameter types in those positions and try
+	' that candidate alone.
 	If rslt Is Nothing Then
 		For i As Integer = 0 To UBound(match)
+			If match(i).GetParameters().Length < types.Length Then Continue For
 			Dim ptypes() As Type = Nothing
 			ReDim ptypes(UBound(types))
 			Dim hasDelegate As Boolean = False
@@ -192,8 +193,7 @@ Friend Class _Binder : Inherits Binder
 			End If
 		Next ' i
 
-		' As a last resort, types are coerced against the first candidate only. CoerceTypes
-		' can throw InvalidCastException here instead of returning False.
+		' As a last resort, types are coerced against the first candidate only.
 		If CoerceTypes(match(0).GetParameters(), types) Then
 			Return binder_.SelectMethod(bindingAttr, match, types, modifiers)
 		Else
@@ -313,14 +313,14 @@ Friend Class _Binder : Inherits Binder
 			paramslen -= 1
 		End While
 
-		' A count mismatch returns False, but an incompatible type throws.
+		' A count mismatch or an incompatible type returns False.
 		If paramslen <> types.Length Then Return False
 
 		' check that the given types can be converted to the parameter types 
 
 		For i = 0 To paramslen - 1
 			If Not IsTypeCompatible(params(i).ParameterType, types(i)) Then
-				Throw New InvalidCastException()
+				Return False
 			End If
 		Next
 
@@ -345,6 +345,8 @@ Friend Class _Binder : Inherits Binder
 		' Object and delegate parameters accept any argument; delegates are built later in
 		' CoerceArg.
 		If toType Is GetType(Object) OrElse NetTypeImpl.IsDelegate(toType) Then Return True
+		' A Nothing argument (no type) fits any reference type.
+		If fromType Is Nothing Then Return Not toType.IsValueType
 		' A script object of the host arrives as a COM object; an interface parameter accepts it,
 		' and CoerceArg casts it with ModuleCast.
 		If toType.IsInterface AndAlso fromType.IsCOMObject Then Return True

@@ -391,7 +391,7 @@ Friend Module _DynamicDllManager
 
     For Each line_ As String In f
       j += 1
-      Dim l() As String = Split(Replace(UCase(Trim(line_)), vbTab, " "), " ", 2)
+      Dim l() As String = Split(Trim(Replace(UCase(line_), vbTab, " ")), " ", 2)
       If Len(l(0)) > 0 AndAlso Left(l(0), 1) <> "'" Then
         Select Case l(0)
           Case "OPTION", "REM"

@@ -113,10 +113,11 @@ Partial Friend Class _Binder : Inherits Binder
     Private Function CoerceArgs(params() As System.Reflection.ParameterInfo, _
     args() As Object, culture As System.Globalization.CultureInfo) As Boolean
 
-        ' build required types array
-        Dim types(params.Length - 1) As Type
+        ' build required types array, one per given argument: CoerceTypes drops the trailing
+        ' optional parameters left out
+        Dim types(args.Length - 1) As Type
         Dim argIndex As Integer
-        For i As Integer = 0 To params.Length - 1
+        For i As Integer = 0 To args.Length - 1
             ' A null argument leaves its slot as Nothing.
             If args(i) IsNot Nothing Then types(i) = args(i).GetType()
         Next
@@ -130,6 +131,8 @@ Partial Friend Class _Binder : Inherits Binder
         ' immediately.
         argIndex = 0
         For Each param As System.Reflection.ParameterInfo In params
+            ' The default binder fills in the optional parameters left out.
+            If argIndex > UBound(args) Then Exit For
             Dim ToT As Type = param.ParameterType
 
             ' Enum.ToObject turns an integral script value into the enum type.
@@ -218,6 +221,9 @@ Partial Friend Class _Binder : Inherits Binder
 
         ' if toType is a Delegate, then any VB method will work.
         If GetType([Delegate]).IsAssignableFrom(toType) Then Return True
+
+        ' a null argument (no type) fits any object type
+        If fromType Is Nothing Then Return Not toType.IsValueType
 
         ' both must be object or value types
         If fromType.IsValueType <> toType.IsValueType Then Return False

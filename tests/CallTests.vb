@@ -1,9 +1,10 @@
 ''' <summary>
-''' A .NET class for the script to call: a field, properties, an optional parameter, a ByRef and
-''' a ParamArray.
+''' A .NET class for the script to call: fields (one a structure with a default property),
+''' properties, an optional parameter, a ByRef, a ParamArray and a delegate parameter.
 ''' </summary>
 Public Class CallSample
     Public Field As Integer = 7
+    Public Bits As Specialized.BitVector32
     Public Property Count As Integer = 1
 
     Public ReadOnly Property Fixed As Integer
@@ -34,6 +35,14 @@ Public Class CallSample
             s += x
         Next
         Return s
+    End Function
+
+    Public Function Pick(ByVal ParamArray xs() As Object) As String
+        Return "params"
+    End Function
+
+    Public Function Pick(ByVal a As Integer, ByVal p As Predicate(Of Integer)) As String
+        Return "predicate:" & p(a)
     End Function
 End Class
 
@@ -114,6 +123,8 @@ Public Class CallTests
         Assert.Null(st.InvokeMember(s, h.Context, "Opt", 0, {h.Box(New Version(1, 2))}, Nothing, hint, ex))
         Assert.IsType(Of MissingMethodException)(ex.GetValue())
         Assert.Equal("bc", h.Invoke(h.Resolve("System.String"), h.Box("abcdef"), "Substring", 0, h.Box(1.0), h.Box(2.0)).GetValue())
+        ' A Nothing argument fits a reference parameter once the other one is converted.
+        Assert.Equal("abc", h.Invoke(h.Resolve("System.Text.StringBuilder"), h.Box(New Text.StringBuilder("abc")), "Insert", 0, h.Box(1.0), h.Box(Nothing)).GetValue().ToString())
     End Sub
 
     ''' <summary>

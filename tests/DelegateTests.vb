@@ -70,6 +70,10 @@ Public Class DelegateTests
         Dim result As INetBox = member.InvokeMember(h.Box(New List(Of Integer) From {1, 2, 3, 4}), 0, args, byrefs, nullable, ex)
         If ex IsNot Nothing Then Throw DirectCast(ex.GetValueRaw(), Exception)
         Assert.Equal(New Integer() {2, 4}, DirectCast(result.GetValueRaw(), List(Of Integer)).ToArray())
+        ' Pick(a, Predicate) is found past the ParamArray overload with fewer parameters.
+        Dim it As INetType = h.Resolve("System.Int32")
+        member = CallTests.WithSample(h).Validate(h.Context, "Pick", 0, {it, h.Resolve("System.Object")}, {it.VT, &H5F00001}, Nothing, latebound)
+        Assert.StartsWith("System.Predicate`1", member.ParamterNetType(1).Name)
     End Sub
 
     ''' <summary>

@@ -44,6 +44,9 @@ Public Class MemberTests
         Run(Member(h, st, "Count", 2), s, 2, b, h.Box(6))
         Assert.Equal(6, Run(Member(h, st, "Count", 1), s, 1, b).GetValue())
         Assert.Equal(7, Run(Member(h, st, "Field", 1), s, 1, b).GetValue())
+        ' Bits(1) reads the structure field, then its default property: the box keeps the sample.
+        Assert.Equal(False, Run(Member(h, st, "Bits", 1, it), s, 1, b, h.Box(1)).GetValue())
+        Assert.IsType(Of CallSample)(s.GetValue())
         Dim e = Assert.ThrowsAny(Of Exception)(Sub() Member(h, st, "Fixed", 1).ResultNetType(True, d, vt))
         Assert.Equal("Property is read only.", e.Message)
         e = Assert.ThrowsAny(Of Exception)(Sub() Member(h, st, "Add", 0, it, it, it))
@@ -68,6 +71,8 @@ Public Class MemberTests
         Dim late As Boolean
         Dim count = it.CreateArrayType(1).Validate(h.Context, "Count", 0, Nothing, Nothing, Nothing, late)
         Assert.Equal(3, Run(count, h.Box(New Integer() {1, 2, 3}), 0, b).GetValue())
+        ' &H6000 asks for an extension that requires a parameter past its receiver.
+        Assert.Equal("Sum", it.CreateArrayType(1).Validate(h.Context, "Sum", &H6000, Nothing, Nothing, Nothing, late).Name)
     End Sub
 
     ''' <summary>
