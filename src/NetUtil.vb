@@ -1,10 +1,5 @@
 Imports System.Reflection
-Imports System.Reflection.Emit
 Imports System.Windows.Forms
-Imports Microsoft.Win32
-Imports OSVERSIONINFO = FendaLin.Basic._Advapi32.OSVERSIONINFO
-Imports SafeRegKeyHandle = Microsoft.Win32.SafeHandles.SafeRegistryHandle
-Imports System.Collections.Generic
 
 ''' <summary>
 ''' Fixed GUID gives this class a stable COM identity, so hosts that look it up by GUID keep
@@ -66,8 +61,7 @@ Public Class NetUtil
     ''' </summary>
     Friend Shared Function AdjustedAssemblyName(ByVal assemb As Assembly, ByVal appdir As String) As String
         Dim name As String = assemb.FullName
-        ' InStr returns 0 when the text is absent, and 0 compares equal to False.
-        If InStr(name, ", processorArchitecture=") = False Then
+        If InStr(name, ", processorArchitecture=") = 0 Then
             Dim arch As ProcessorArchitecture = assemb.GetName().ProcessorArchitecture
             If arch <> ProcessorArchitecture.None Then
                 name = name & ", processorArchitecture=" & arch.ToString
