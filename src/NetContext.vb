@@ -39,10 +39,6 @@ Public Class NetContext
         If ParentContext IsNot Nothing Then
             ' CType throws InvalidCastException if the parent is not a NetContext.
             parentcontext_ = CType(ParentContext, NetContext)
-            ' One special case
-            If parentcontext_.Impl().GetFactoryImpl() IsNot contextimpl_.GetFactoryImpl() Then
-                parentcontext_ = parentcontext_
-            End If
         End If
         ' Impl maps a Nothing parent to Nothing, so the impl is detached too.
         contextimpl_.AttachParent(Impl(ParentContext))

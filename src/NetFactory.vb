@@ -61,10 +61,10 @@ Public Class NetFactory
 	Public Sub AttachCallback(ByVal Callback As ICOMCallback) Implements INetFactory.AttachCallback
 		If Not (Callback Is Nothing) Then
 			If Not (callback_ Is Nothing) Then callback_.Detach()
-			Dim callbackimp As New ComCallbackImpl(factoryimpl_)
+			Dim callbackimpl As New ComCallbackImpl(factoryimpl_)
 			callback_ = New ComCallback(Callback)
-			callbackimp.AttachCallback(callback_)
-			factoryimpl_.AttachCallbackImpl(callbackimp)
+			callbackimpl.AttachCallback(callback_)
+			factoryimpl_.AttachCallbackImpl(callbackimpl)
 		Else
 			If Not (callback_ Is Nothing) Then
 				' The factory drops its reference first, so it stops using the callback before

@@ -21,13 +21,11 @@ Public Class NetMember
     ''' Returns Nothing for Nothing, so a missing member reaches the script as null instead of
     ''' an empty wrapper.
     ''' </summary>
-    Friend Shared Function Wrap(ByVal typeimpl As NetMemberImpl) As NetMember
-        If typeimpl Is Nothing Then
+    Friend Shared Function Wrap(ByVal memberimpl As NetMemberImpl) As NetMember
+        If memberimpl Is Nothing Then
             Return Nothing
         Else
-            Dim m As NetMember
-            m = New NetMember(typeimpl)
-            Return m
+            Return New NetMember(memberimpl)
         End If
     End Function
 
@@ -50,14 +48,10 @@ Public Class NetMember
     ''' by the wrapped exception box, which is Nothing when the call succeeded.
     ''' </summary>
     Public Function InvokeMember(ByVal Box As INetBox, ByVal invokekind As Short, ByRef Args() As INetBox, ByRef ByRefs As Integer, ByRef NullableResult As Boolean, ByRef Ex As INetBox) As INetBox Implements INetMember.InvokeMember
-        Dim iargs() As NetBoxImpl
-        iargs = NetBox.Impls(Args)
+        Dim iargs() As NetBoxImpl = NetBox.Impls(Args)
+        Dim iex As NetBoxImpl = NetBox.Impl(Ex)
 
-        Dim iex As NetBoxImpl
-        iex = NetBox.Impl(Ex)
-
-        Dim bi As NetBoxImpl
-        bi = memberimpl_.InvokeMember(NetBox.Impl(Box), invokekind, iargs, ByRefs, NullableResult, iex)
+        Dim bi As NetBoxImpl = memberimpl_.InvokeMember(NetBox.Impl(Box), invokekind, iargs, ByRefs, NullableResult, iex)
         Ex = NetBox.Wrap(iex)
 
         If ((Ex Is Nothing) AndAlso ((invokekind And 2) = 0) AndAlso ByRefs <> 0) Then NetBox.CopyBack(Args, iargs, ByRefs)

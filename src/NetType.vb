@@ -36,9 +36,7 @@ Public Class NetType
         If typeimpl Is Nothing Then
             Return Nothing
         Else
-            Dim m As NetType
-            m = New NetType(typeimpl)
-            Return m
+            Return New NetType(typeimpl)
         End If
     End Function
 
@@ -75,14 +73,10 @@ Public Class NetType
     ''' passed ByRef, so the implementation can update it for the caller.
     ''' </summary>
     Public Function InvokeMember(ByVal Box As INetBox, ByVal Context As INetContext, ByVal MemberName As String, ByVal InvokeKind As Short, ByRef Args() As INetBox, ByVal Names() As String, ByRef Hint As Integer, ByRef Ex As INetBox) As INetBox Implements INetType.InvokeMember
-        Dim iargs() As NetBoxImpl
-        iargs = NetBox.Impls(Args)
+        Dim iargs() As NetBoxImpl = NetBox.Impls(Args)
+        Dim iex As NetBoxImpl = NetBox.Impl(Ex)
 
-        Dim iex As NetBoxImpl
-        iex = NetBox.Impl(Ex)
-
-        Dim bi As NetBoxImpl
-        bi = typeimpl_.InvokeMember(NetBox.Impl(Box), NetContext.Impl(Context), MemberName, InvokeKind, iargs, Names, Hint, iex)
+        Dim bi As NetBoxImpl = typeimpl_.InvokeMember(NetBox.Impl(Box), NetContext.Impl(Context), MemberName, InvokeKind, iargs, Names, Hint, iex)
         Ex = NetBox.Wrap(iex)
 
         ' The mask -1 has every bit set, so every argument is treated as by-reference.
@@ -120,10 +114,7 @@ Public Class NetType
     ''' A NetType of Nothing is passed on as Nothing.
     ''' </summary>
     Public Function IsA(ByVal NetType As INetType) As Boolean Implements INetType.IsA
-        Dim ntyp As NetTypeImpl
-        ntyp = Impl(NetType)
-
-        Return typeimpl_.IsA(ntyp)
+        Return typeimpl_.IsA(Impl(NetType))
     End Function
 
     Public ReadOnly Property AssemblyQualifiedName() As String Implements INetType.AssemblyQualifiedName
@@ -141,9 +132,7 @@ Public Class NetType
     End Function
 
     Public Sub RedimArray(ByVal Box As INetBox, ByVal Lengths() As Integer) Implements INetType.RedimArray
-        Dim bi As NetBoxImpl
-        bi = NetBox.Impl(Box)
-        typeimpl_.RedimArray(bi, Lengths)
+        typeimpl_.RedimArray(NetBox.Impl(Box), Lengths)
     End Sub
 
     ''' <summary>
@@ -151,13 +140,8 @@ Public Class NetType
     ''' even when bi stays the same.
     ''' </summary>
     Public Function ManageNetDelegates(ByRef Box As INetBox, ByVal ComDelegate As IntPtr, ByVal EventBox As INetBox) As INetBox Implements INetType.ManageNetDelegates
-        Dim bi As NetBoxImpl
-        Dim ebi As NetBoxImpl
-        bi = NetBox.Impl(Box)
-        ebi = NetBox.Impl(EventBox)
-
-        Dim rbi As NetBoxImpl
-        rbi = typeimpl_.ManageNetDelegates(bi, ComDelegate, ebi)
+        Dim bi As NetBoxImpl = NetBox.Impl(Box)
+        Dim rbi As NetBoxImpl = typeimpl_.ManageNetDelegates(bi, ComDelegate, NetBox.Impl(EventBox))
         Box = NetBox.Wrap(bi)
 
         Return NetBox.Wrap(rbi)
@@ -229,9 +213,7 @@ Public Class NetType
     End Property
 
     Public Sub WrapAsNullable(ByVal Box As INetBox) Implements INetType.WrapAsNullable
-        Dim bi As NetBoxImpl
-        bi = NetBox.Impl(Box)
-        typeimpl_.WrapAsNullable(bi)
+        typeimpl_.WrapAsNullable(NetBox.Impl(Box))
     End Sub
 
     Public ReadOnly Property NetKind() As Short Implements INetType.NetKind
@@ -244,9 +226,6 @@ Public Class NetType
     ''' A NetType of Nothing is passed on as Nothing.
     ''' </summary>
     Public Function IsConvertableFrom(ByVal NetType As INetType) As Boolean Implements INetType.IsConvertableFrom
-        Dim ntyp As NetTypeImpl
-        ntyp = Impl(NetType)
-
-        Return typeimpl_.IsConvertableFrom(ntyp)
+        Return typeimpl_.IsConvertableFrom(Impl(NetType))
     End Function
 End Class
