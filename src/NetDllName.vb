@@ -56,11 +56,9 @@ Public Class NetDllName
 		debug_ = debug
 		codeid_ = codeid
 
-		Dim bit32 As String = ""
-		bit32 = "40"
 		' CompileId, LibName and CodeId are not hashed, so changing them never changes hash_.
 		' CType(Boolean, String) gives "True" or "False".
-		hash_ = getMd5Hash(projectpath_ & "" & ControlChars.CrLf & "" & references_ & wwversion_ & entrypoint_ & CType(debug_, String) & bit32)
+		hash_ = getMd5Hash(projectpath_ & ControlChars.CrLf & references_ & wwversion_ & entrypoint_ & CType(debug_, String) & "40")
 	End Sub
 
 	Public ReadOnly Property DllName() As String Implements INetDllName.DllName
