@@ -38,16 +38,15 @@ Public Class NetMemberImpl
     ''' memberinfo2 is checked against the factory before any result type is worked out, so a
     ''' denied member never yields a NetMemberImpl.
     ''' </summary>
-    Public Sub New(ByVal factoryimpl As NetFactoryImpl, ByVal type2 As Type, ByVal typemap() As Integer, ByVal memberinfo2 As MemberInfo, ByVal extension As Boolean)
+    Public Sub New(ByVal factoryimpl As NetFactoryImpl, ByVal type As Type, ByVal typemap() As Integer, ByVal memberinfo2 As MemberInfo, ByVal extension As Boolean)
         factoryimpl_ = factoryimpl
         memberinfo2_ = memberinfo2
         typemap_ = typemap
         extension_ = extension
 
-        Dim rt As Type
-        rt = Nothing
+        Dim rt As Type = Nothing
 
-        If Not factoryimpl_.IsMemberAllowed(type2, memberinfo2) Then
+        If Not factoryimpl_.IsMemberAllowed(type, memberinfo2) Then
             If memberinfo2.MemberType = MemberTypes.Constructor Then
                 Throw New Exception("New not allowed.")
             Else
@@ -72,17 +71,14 @@ Public Class NetMemberImpl
 
         ' Void results leave resulttype_ as Nothing, so ResultNetType later returns Nothing
         ' for them.
-        If (rt Is GetType(System.Void)) Then
-        Else
-            InitResultType(rt)
-        End If
+        If rt IsNot GetType(Void) Then InitResultType(rt)
     End Sub
 
-    Public Sub New(ByVal factoryimpl As NetFactoryImpl, ByVal type_ As Type, ByVal typemap() As Integer, ByVal pi As PropertyInfo)
+    Public Sub New(ByVal factoryimpl As NetFactoryImpl, ByVal type As Type, ByVal typemap() As Integer, ByVal pi As PropertyInfo)
         factoryimpl_ = factoryimpl
         typemap_ = typemap
 
-        If Not factoryimpl_.IsMemberAllowed(type_, pi) Then
+        If Not factoryimpl_.IsMemberAllowed(type, pi) Then
             Throw New Exception("Call not allowed.")
         End If
 
@@ -92,11 +88,11 @@ Public Class NetMemberImpl
         InitResultType(pi.PropertyType)
     End Sub
 
-    Public Sub New(ByVal factoryimpl As NetFactoryImpl, ByVal type_ As Type, ByVal typemap() As Integer, ByVal fi As FieldInfo)
+    Public Sub New(ByVal factoryimpl As NetFactoryImpl, ByVal type As Type, ByVal typemap() As Integer, ByVal fi As FieldInfo)
         factoryimpl_ = factoryimpl
         typemap_ = typemap
 
-        If Not factoryimpl_.IsMemberAllowed(type_, fi) Then
+        If Not factoryimpl_.IsMemberAllowed(type, fi) Then
             Throw New Exception("Call not allowed.")
         End If
 
@@ -115,16 +111,12 @@ Public Class NetMemberImpl
             resultdim_ = CShort(t.GetArrayRank)
         End If
 
-        Dim rtproxy As Type
-        rtproxy = NetTypeImpl.Deproxy(resulttype_, typemap_)
+        Dim rtproxy As Type = NetTypeImpl.Deproxy(resulttype_, typemap_)
 
         ' resulttypemap_ is set only when Deproxy changes the type, meaning the result
         ' involves proxy types. ResultNetType and ParameterNetType look types up with this
         ' map.
-        If rtproxy Is resulttype_ Then
-        Else
-            resulttypemap_ = typemap_
-        End If
+        If rtproxy IsNot resulttype_ Then resulttypemap_ = typemap_
 
         nullableresult_ = Not (NetTypeImpl.GetNullableUnderlyingType(resulttype_) Is Nothing)
 
@@ -132,9 +124,7 @@ Public Class NetMemberImpl
         ' finds only a public setter. Fields leave settingallowed_ False, but ResultNetType
         ' rejects a set only for properties.
         If memberinfo2_.MemberType = MemberTypes.Property Then
-            Dim pi As PropertyInfo
-            pi = DirectCast(memberinfo2_, PropertyInfo)
-
+            Dim pi As PropertyInfo = DirectCast(memberinfo2_, PropertyInfo)
             settingallowed_ = Not (pi.GetSetMethod Is Nothing)
         End If
     End Sub
@@ -167,10 +157,9 @@ Public Class NetMemberImpl
         If (Not (resulttypemap_ Is Nothing)) Then
             If (Not (resulttype_ Is Nothing)) Then
                 If (resulttype_.BaseType Is GetType(_TypeProxy)) Then
-                    Dim nr As Integer
                     ' The proxy type's name holds its index into resulttypemap_ from the 11th
                     ' character on. CInt throws if that part is not a number.
-                    nr = CInt(Mid(resulttype_.Name, 11))
+                    Dim nr As Integer = CInt(Mid(resulttype_.Name, 11))
 
                     VT = resulttypemap_(nr)
                     Return Nothing
@@ -198,8 +187,7 @@ Public Class NetMemberImpl
             Values = NetBoxImpl.Values(Args)
         End If
 
-        Dim o As Object
-        o = Nothing
+        Dim o As Object = Nothing
 
         ' Any exception from the call is returned in Ex instead of thrown, and the result box
         ' is then built from Nothing. By-reference values are copied back only after a
@@ -212,7 +200,7 @@ Public Class NetMemberImpl
                 factoryimpl_.CopyBack(Args, Values, ByRefs, extension_)
             End If
         Catch e As Exception
-            Ex = factoryimpl_.CreateBoxImpl(CObj(e))
+            Ex = factoryimpl_.CreateBoxImpl(e)
         End Try
 
         Return factoryimpl_.CreateBoxImpl(o)
@@ -224,14 +212,12 @@ Public Class NetMemberImpl
     ''' leaves them 0 and False.
     ''' </summary>
     Public Function InvokeMember_(ByVal boximpl As NetBoxImpl, ByVal invokekind As Short, ByRef Values() As Object, ByRef ByRefs As Integer, ByRef NullableResult As Boolean) As Object
-        Dim retval As Object
-        retval = Nothing
+        Dim retval As Object = Nothing
 
         ByRefs = 0
         NullableResult = False
 
-        Dim setvalue As Boolean
-        setvalue = False
+        Dim setvalue As Boolean = False
 
         ' Only the low four bits of invokekind select the kind of access; 2 means a property
         ' or field is being set.
@@ -240,8 +226,7 @@ Public Class NetMemberImpl
                 setvalue = True
         End Select
 
-        Dim obj As Object
-        obj = Nothing
+        Dim obj As Object = Nothing
 
         ' Bit 32 and extension methods need no target object; every other call throws
         ' NullReferenceException without one.
@@ -260,29 +245,25 @@ Public Class NetMemberImpl
             ' IsResultAllowed before anything is called on it.
             If Not (memberinfo1_ Is Nothing) Then
                 obj = NetTypeImpl.TryComCast(obj, memberinfo1_.DeclaringType)
-                Dim val As System.ValueType
-                val = TryCast(obj, System.ValueType)
+                Dim val As System.ValueType = TryCast(obj, System.ValueType)
 
                 Select Case memberinfo1_.MemberType
                     Case MemberTypes.Method
-                        Dim mi1method As MethodInfo
-                        mi1method = DirectCast(memberinfo1_, MethodInfo)
+                        Dim mi1method As MethodInfo = DirectCast(memberinfo1_, MethodInfo)
                         If (val Is Nothing) Then
                             obj = mi1method.Invoke(obj, Nothing)
                         Else
                             obj = mi1method.Invoke(val, Nothing)
                         End If
                     Case MemberTypes.Property
-                        Dim pi1getmethod As MethodInfo
-                        pi1getmethod = DirectCast(memberinfo1_, PropertyInfo).GetGetMethod
+                        Dim pi1getmethod As MethodInfo = DirectCast(memberinfo1_, PropertyInfo).GetGetMethod
                         If (val Is Nothing) Then
                             obj = pi1getmethod.Invoke(obj, Nothing)
                         Else
                             obj = pi1getmethod.Invoke(val, Nothing)
                         End If
                     Case MemberTypes.Field
-                        Dim fi1 As FieldInfo
-                        fi1 = DirectCast(memberinfo1_, FieldInfo)
+                        Dim fi1 As FieldInfo = DirectCast(memberinfo1_, FieldInfo)
                         If (val Is Nothing) Then
                             obj = fi1.GetValue(obj)
                         Else
@@ -295,19 +276,15 @@ Public Class NetMemberImpl
                 End If
             End If
 
-            Dim typebinder As Binder
             ' Argument conversions during the call go through this binder, which uses the
             ' factory and the type map of the declaring type.
-            typebinder = New _Binder(factoryimpl_, memberinfo2_.DeclaringType, typemap_)
+            Dim typebinder As Binder = New _Binder(factoryimpl_, memberinfo2_.DeclaringType, typemap_)
 
             Select Case (memberinfo2_.MemberType)
                 Case MemberTypes.Constructor, MemberTypes.Method, MemberTypes.Property
-                    Dim ci As ConstructorInfo
-                    ci = Nothing
-                    Dim mi As MethodInfo
-                    mi = Nothing
-                    Dim pis() As ParameterInfo
-                    Erase pis
+                    Dim ci As ConstructorInfo = Nothing
+                    Dim mi As MethodInfo = Nothing
+                    Dim pis() As ParameterInfo = Nothing
 
                     Select Case memberinfo2_.MemberType
                         Case MemberTypes.Constructor
@@ -317,8 +294,7 @@ Public Class NetMemberImpl
                             mi = DirectCast(memberinfo2_, MethodInfo)
                             pis = mi.GetParameters
                         Case MemberTypes.Property
-                            Dim pi As PropertyInfo
-                            pi = DirectCast(memberinfo2_, PropertyInfo)
+                            Dim pi As PropertyInfo = DirectCast(memberinfo2_, PropertyInfo)
                             If (setvalue) Then
                                 mi = pi.GetSetMethod
                             Else
@@ -336,8 +312,7 @@ Public Class NetMemberImpl
                             pis = mi.GetParameters
                     End Select
 
-                    Dim extraargs As Boolean
-                    extraargs = True
+                    Dim extraargs As Boolean = True
 
                     Dim vl As Integer
                     If (Values Is Nothing) Then
@@ -358,20 +333,16 @@ Public Class NetMemberImpl
                             OrElse (Not (pis(UBound(pis)).ParameterType Is GetType(Object())) AndAlso Not (Values(UBound(Values)).GetType Is pis(UBound(pis)).ParameterType)) Then
                             extraargs = False
 
-                            Dim paramerraytype As Type
-                            paramerraytype = pis(UBound(pis)).ParameterType.GetElementType
+                            Dim paramarraytype As Type = pis(UBound(pis)).ParameterType.GetElementType
+                            Dim ar As System.Array = System.Array.CreateInstance(paramarraytype, vl - UBound(pis))
 
-                            Dim ar As System.Array
-                            ar = System.Array.CreateInstance(paramerraytype, vl - UBound(pis))
-
-                            Dim n As Integer
-                            For n = 0 To UBound(ar)
+                            For n As Integer = 0 To UBound(ar)
                                 Dim v1 As Object = Values(UBound(pis) + n)
                                 ' Elements are converted only when their type differs from the
                                 ' element type; Nothing and Object elements are stored as they
                                 ' are.
-                                If (Not (paramerraytype Is GetType(Object)) AndAlso Not (v1 Is Nothing) AndAlso Not (v1.GetType Is paramerraytype)) Then
-                                    v1 = typebinder.ChangeType(v1, paramerraytype, Nothing)
+                                If (Not (paramarraytype Is GetType(Object)) AndAlso Not (v1 Is Nothing) AndAlso Not (v1.GetType Is paramarraytype)) Then
+                                    v1 = typebinder.ChangeType(v1, paramarraytype, Nothing)
                                 End If
                                 ar.SetValue(v1, n)
                             Next
@@ -403,25 +374,22 @@ Public Class NetMemberImpl
                             If (vl - 1 < UBound(pis)) Then
                                 Values(UBound(pis)) = Values(vl - 1)
                                 Values(vl - 1) = Nothing
-                                Dim j As Integer
-                                For j = vl - 1 To UBound(pis) - 1
+                                For j As Integer = vl - 1 To UBound(pis) - 1
                                     If (pis(j).IsOptional) Then
                                         Values(j) = pis(j).DefaultValue
                                     End If
                                 Next
                             Else
-                                Dim j2 As Integer
-                                For j2 = vl To UBound(pis)
+                                For j2 As Integer = vl To UBound(pis)
                                     If (pis(j2).IsOptional) Then
                                         Values(j2) = pis(j2).DefaultValue
                                     End If
                                 Next
                             End If
                         Else
-                            Dim j3 As Integer
                             ' Missing optional parameters get their declared default values;
                             ' missing required ones stay Nothing.
-                            For j3 = vl To UBound(pis)
+                            For j3 As Integer = vl To UBound(pis)
                                 If (pis(j3).IsOptional) Then
                                     Values(j3) = pis(j3).DefaultValue
                                 End If
@@ -435,8 +403,7 @@ Public Class NetMemberImpl
                     If Not (ci Is Nothing) Then
                         retval = ci.Invoke(BindingFlags.Default, typebinder, Values, Nothing)
                     Else
-                        Dim val As System.ValueType
-                        val = TryCast(obj, System.ValueType)
+                        Dim val As System.ValueType = TryCast(obj, System.ValueType)
 
                         ' Invoking on the boxed value type changes the boxed copy. SetValue
                         ' stores that box back so changes to the structure are kept, unless it
@@ -475,8 +442,7 @@ Public Class NetMemberImpl
                     ' is 1 Or 4 = 5. Beyond 31 parameters only the first 31 are mapped and the
                     ' sign bit is set.
                     If (extraargs) Then
-                        Dim ll As Integer
-                        ll = pis.Length
+                        Dim ll As Integer = pis.Length
                         If extension_ Then ll = ll - 1
 
                         If (ll > 31) Then
@@ -484,14 +450,12 @@ Public Class NetMemberImpl
                             ByRefs = Integer.MinValue
                         End If
 
-                        Dim x As Integer
-                        Dim off As Integer
-                        off = 0
+                        Dim off As Integer = 0
                         If (extension_) Then
                             off = 1
                         End If
 
-                        For x = 0 To ll - 1
+                        For x As Integer = 0 To ll - 1
                             If (pis(off).ParameterType.IsByRef) Then
                                 ByRefs = ByRefs Or (1 << x)
                             End If
@@ -500,14 +464,12 @@ Public Class NetMemberImpl
                         Next
                     End If
                 Case MemberTypes.Field
-                    Dim fi As FieldInfo
-                    fi = DirectCast(memberinfo2_, FieldInfo)
+                    Dim fi As FieldInfo = DirectCast(memberinfo2_, FieldInfo)
 
                     ' A field set takes Values(0) as the new value; a field get ignores all
                     ' values.
                     If (setvalue) Then
-                        Dim val As System.ValueType
-                        val = TryCast(obj, System.ValueType)
+                        Dim val As System.ValueType = TryCast(obj, System.ValueType)
 
                         If (val Is Nothing) Then
                             fi.SetValue(obj, Values(0), BindingFlags.Default, typebinder, Nothing)
@@ -541,11 +503,10 @@ Public Class NetMemberImpl
     End Property
 
     Public Function ParameterNetType(ByVal Index As Short) As NetTypeImpl
-        Dim type_ As Type
-        type_ = GetParameterType(Index)
-        If type_ Is Nothing Then Return Nothing
+        Dim t As Type = GetParameterType(Index)
+        If t Is Nothing Then Return Nothing
 
-        Return factoryimpl_.FindOrCreateNetTypeImpl(type_, resulttypemap_)
+        Return factoryimpl_.FindOrCreateNetTypeImpl(t, resulttypemap_)
     End Function
 
     ''' <summary>
@@ -556,23 +517,16 @@ Public Class NetMemberImpl
     Private Function GetParameterType(ByVal Index As Short) As Type
         If (extension_) Then Index = CShort(Index + 1)
 
-        Dim pis() As ParameterInfo
-        Erase pis
+        Dim pis() As ParameterInfo = Nothing
 
         Select Case (memberinfo2_.MemberType)
             Case MemberTypes.Constructor
-                Dim ci As ConstructorInfo
-                ci = DirectCast(memberinfo2_, ConstructorInfo)
-                pis = ci.GetParameters
+                pis = DirectCast(memberinfo2_, ConstructorInfo).GetParameters
             Case MemberTypes.Method
-                Dim mi As MethodInfo
-                mi = DirectCast(memberinfo2_, MethodInfo)
-                pis = mi.GetParameters
+                pis = DirectCast(memberinfo2_, MethodInfo).GetParameters
             Case MemberTypes.Property
-                Dim pi As PropertyInfo
-                pi = DirectCast(memberinfo2_, PropertyInfo)
-                Dim mi As MethodInfo
-                mi = pi.GetSetMethod
+                Dim pi As PropertyInfo = DirectCast(memberinfo2_, PropertyInfo)
+                Dim mi As MethodInfo = pi.GetSetMethod
                 If (mi Is Nothing) Then mi = pi.GetGetMethod()
                 If Not (mi Is Nothing) Then pis = mi.GetParameters
             Case Else
