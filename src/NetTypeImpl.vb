@@ -254,14 +254,12 @@ Imports Microsoft.VisualBasic.CompilerServices
     End Function
 
     Friend Shared Function IsComEventInterface(ByVal type As System.Type) As Boolean
-        Dim a() As Object
-        a = type.GetCustomAttributes(GetType(ComEventInterfaceAttribute), False)
+        Dim a() As Object = type.GetCustomAttributes(GetType(ComEventInterfaceAttribute), False)
         Return a IsNot Nothing And a.Length > 0
     End Function
 
     Friend Shared Function IsCoClass(ByVal type As System.Type) As Boolean
-        Dim a() As Object
-        a = type.GetCustomAttributes(GetType(CoClassAttribute), False)
+        Dim a() As Object = type.GetCustomAttributes(GetType(CoClassAttribute), False)
         Return a IsNot Nothing AndAlso a.Length > 0
     End Function
 
@@ -290,8 +288,7 @@ Imports Microsoft.VisualBasic.CompilerServices
     End Function
 
     Friend Shared Function IsParamArray(ByVal pi As ParameterInfo) As Boolean
-        Dim a() As Object
-        a = pi.GetCustomAttributes(GetType(ParamArrayAttribute), False)
+        Dim a() As Object = pi.GetCustomAttributes(GetType(ParamArrayAttribute), False)
         Return a IsNot Nothing And a.Length > 0
     End Function
 
@@ -661,7 +658,6 @@ Imports Microsoft.VisualBasic.CompilerServices
                                 End If
                             Catch ex As Exception
                                 'what I was doing here was getting around the fact that I inaccurately throw private and sometimes public class members as com interfaces with no suitable property to get.
-                                e = ex
                                 e = latebounderror
                             End Try
                         Catch ex0 As MissingMethodException
@@ -754,8 +750,7 @@ Imports Microsoft.VisualBasic.CompilerServices
                                 types(i) = If(values(i) Is Nothing, GetType(Object), values(i).GetType())
                             Next
                         End If
-                        Dim target2 As Object = target
-                        If type = GetType(System.Array) AndAlso target2 IsNot Nothing Then type = target2.GetType()
+                        If type = GetType(System.Array) AndAlso target IsNot Nothing Then type = target.GetType()
                         Dim m As MethodInfo = contextimpl.GetExtensionMethod(type, MemberName, types, 0)
                         If m IsNot Nothing Then
                             ' Makes the next call with this Hint skip the member search and go
@@ -767,15 +762,15 @@ Imports Microsoft.VisualBasic.CompilerServices
                             ' The target becomes the first argument of the extension method.
                             ' Script arguments fill the following slots, and any remaining
                             ' parameters take their declared default values.
-                            values2(0) = target2
+                            values2(0) = target
                             For i As Integer = 1 To UBound(values2)
                                 values2(i) = If(i <= offset, values(i - 1), m.GetParameters()(i).DefaultValue)
                             Next
                             Dim extbf As BindingFlags = BindingFlags.IgnoreCase Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.InvokeMethod Or BindingFlags.GetProperty Or BindingFlags.GetField
-                            Dim type2 As Type = m.GetParameters()(0).ParameterType
-                            Dim ty2 As New _Binder(factoryimpl_, type2, typemap_)
+                            Dim receivertype As Type = m.GetParameters()(0).ParameterType
+                            Dim extbinder As New _Binder(factoryimpl_, receivertype, typemap_)
                             Try
-                                result = m.Invoke(Nothing, extbf, ty2, values2, Nothing)
+                                result = m.Invoke(Nothing, extbf, extbinder, values2, Nothing)
                                 e = Nothing
                             Catch ex As MissingMethodException
                                 latebound = True
@@ -976,8 +971,7 @@ Imports Microsoft.VisualBasic.CompilerServices
                                          (InvokeKind And 256) = 0 Then
                 Dim extensionmethod As MethodInfo = contextimpl.GetExtensionMethod(deproxiedtype_, MemberName, ts, InvokeKind)
                 If extensionmethod IsNot Nothing Then
-                    Dim mm As New NetMemberImpl(factoryimpl_, extensionmethod.DeclaringType, typemap_, extensionmethod, True)
-                    Return mm
+                    Return New NetMemberImpl(factoryimpl_, extensionmethod.DeclaringType, typemap_, extensionmethod, True)
                 End If
             End If
         End If
@@ -1056,8 +1050,8 @@ Imports Microsoft.VisualBasic.CompilerServices
                     Return New NetMemberImpl(factoryimpl_, t, typemap_, found, False)
                 End If
             ElseIf MemberName = "" Then
-                Dim ctors() As MemberInfo = t.GetDefaultMembers()
-                Dim found As MemberInfo = sc.FindBest(ctors)
+                Dim defaults() As MemberInfo = t.GetDefaultMembers()
+                Dim found As MemberInfo = sc.FindBest(defaults)
                 If found IsNot Nothing Then
                     Return New NetMemberImpl(factoryimpl_, t, typemap_, found, False)
                 End If
@@ -1065,10 +1059,10 @@ Imports Microsoft.VisualBasic.CompilerServices
                 ' obj.Member(args) where Member takes no arguments: the default member of Member's
                 ' result type is validated with the same arguments. MemberInfo1 keeps the first
                 ' hop so the call can be replayed.
-                Dim t2001 As System.Type = Nothing
-                Dim get1 As MemberInfo = factoryimpl_.NoParamMember(t, typemap_, bf, MemberName, t2001)
+                Dim resulttype As System.Type = Nothing
+                Dim get1 As MemberInfo = factoryimpl_.NoParamMember(t, typemap_, bf, MemberName, resulttype)
                 If get1 IsNot Nothing Then
-                    Dim mm As NetMemberImpl = Validate(t2001, "", bf, sc.Types, Names, InvokeKind, LateBound)
+                    Dim mm As NetMemberImpl = Validate(resulttype, "", bf, sc.Types, Names, InvokeKind, LateBound)
                     If LateBound Then Return Nothing
                     If mm IsNot Nothing Then
                         mm.MemberInfo1 = get1
@@ -1214,9 +1208,8 @@ Imports Microsoft.VisualBasic.CompilerServices
     ''' </summary>
     Public Sub RedimArray(ByVal boximpl As NetBoxImpl, ByRef Lengths() As Integer)
         Dim v As Object = NetBoxImpl.Value(boximpl)
-        Dim arr As Array = Nothing
         '2010 use CreateArray in case 'Lengths' is longer than the rank.
-        arr = System.Array.CreateInstance(deproxiedtype_, Lengths)
+        Dim arr As Array = System.Array.CreateInstance(deproxiedtype_, Lengths)
 
         '10/07 preserve old array items after redim, but interestingly zeroing them is allowed:
         If v IsNot Nothing Then
@@ -1237,9 +1230,6 @@ Imports Microsoft.VisualBasic.CompilerServices
         End If
         boximpl.SetValue(arr)
 
-    End Sub
-
-    Private Sub ArrayCopy(ByVal a2 As Array, ByVal a As Array, ByVal len As Integer)
     End Sub
 
 
