@@ -109,7 +109,6 @@ Public Class NetContextImpl
   End Function
 
   Friend Function GetExtensionMethod(ByVal type As Type, ByVal importprefixs As List(Of String), ByVal name As String, ByVal pts() As Type, ByVal InvokeKind As Short) As Reflection.MethodInfo
-    Dim Mis As New List(Of Reflection.MethodInfo)
     For pass As Integer = 0 To 1
       For Each ref As Reference In references_(pass)
         Dim assemb As Reflection.Assembly = ref.assemb
@@ -130,7 +129,6 @@ Public Class NetContextImpl
               Next
               Dim flags As Reflection.BindingFlags = BindingFlags.IgnoreCase Or BindingFlags.[Static] Or BindingFlags.[Public] Or BindingFlags.InvokeMethod Or BindingFlags.OptionalParamBinding
               Dim declaringtype As Type = Extm.DeclaringType
-              Dim binder As Reflection.Binder = New _Binder(factoryimpl_, declaringtype, Nothing)
               ' Overload resolution runs over the declaring module. The extension is accepted only
               ' if resolution picks this very method, so a better-fitting overload in the same
               ' module wins.
@@ -417,7 +415,6 @@ Public Class NetContextImpl
               prototype = "Function " + prototype
             End If
           Case MemberTypes.Field
-            Dim fi As Reflection.FieldInfo = DirectCast(m, Reflection.FieldInfo)
           Case MemberTypes.Property
             Dim pi As Reflection.PropertyInfo = DirectCast(m, Reflection.PropertyInfo)
             If Not pi.CanWrite Then
@@ -784,9 +781,9 @@ Public Class NetContextImpl
         Matches = Matches + 1
       End If
     Else
-      Dim matches__ As Integer
-      t = FindMemberNoCache(Name, AllImportPrefixs(True), matches__)
-      Select Case matches__
+      Dim count As Integer
+      t = FindMemberNoCache(Name, AllImportPrefixs(True), count)
+      Select Case count
         Case 0
           findmembercache_.Add(Name, Nothing)
         Case 1
@@ -794,7 +791,7 @@ Public Class NetContextImpl
         Case Else
           findmembercache_.Add(Name, GetType(Void))
       End Select
-      Matches = Matches + matches__
+      Matches = Matches + count
     End If
     Return t
   End Function
@@ -821,9 +818,9 @@ Public Class NetContextImpl
       End If
       Return t
     End If
-    Dim matches__ As Integer
-    t = FindMemberNoCache(Name, ImportPrefixs, matches__)
-    Select Case matches__
+    Dim count As Integer
+    t = FindMemberNoCache(Name, ImportPrefixs, count)
+    Select Case count
       Case 0
         globalfindmembercache_.Add(Name, Nothing)
       Case 1
@@ -831,7 +828,7 @@ Public Class NetContextImpl
       Case Else
         globalfindmembercache_.Add(Name, GetType(Void))
     End Select
-    Matches = Matches + matches__
+    Matches = Matches + count
     Return t
   End Function
 
@@ -891,8 +888,8 @@ Public Class NetContextImpl
         ' costs a scan of the whole assembly.
         For Each t2 As Type In GetAllowedTypes(assemb)
           t = t2
-          Dim importdefs_ As New ImportDefs("", False)
-          Dim name2 As String = factoryimpl_.AdjustedTypeName(t, Nothing, importdefs_, True, True)
+          Dim noimports As New ImportDefs("", False)
+          Dim name2 As String = factoryimpl_.AdjustedTypeName(t, Nothing, noimports, True, True)
           If StrComp(fullname, name2, CompareMethod.Text) = 0 AndAlso t IsNot Type AndAlso AnyMember(t, memberName) Then
             Type = t
             Matches = Matches + 1
@@ -1098,10 +1095,8 @@ Public Class NetContextImpl
           Return m.Name + " A"
         End If
       Case MemberTypes.Property
-        Dim member As Reflection.PropertyInfo = DirectCast(m, Reflection.PropertyInfo)
         Return m.Name + " B"
       Case MemberTypes.Field
-        Dim member As Reflection.FieldInfo = DirectCast(m, Reflection.FieldInfo)
         Return m.Name + If(t.IsEnum, " E", " B")
       Case MemberTypes.Event
         Return m.Name + " D"
@@ -1653,18 +1648,16 @@ Public Class NetContextImpl
           ' A member lookup without imports returns an empty string.
           If imports_.Imps.Count = 0 Then Return ""
           Dim matches As Integer = 0
-          Dim t As Type = Nothing
-          t = FindMember(Prefix, imports_.Imps, matches)
+          Dim t As Type = FindMember(Prefix, imports_.Imps, matches)
           If t Is Nothing Then Return ""
-          Dim T1 As String
+          Dim tname As String
           If (Flags And &H2000) <> 0 Then
-            T1 = t.AssemblyQualifiedName
+            tname = t.AssemblyQualifiedName
           Else
             Dim autoconvt As Boolean = (Flags And &H4000) <> 0
-            Dim T2 As String = factoryimpl_.AdjustedTypeName(t, Nothing, imports_, Not autoconvt, Not autoconvt)
-            T1 = T2
+            tname = factoryimpl_.AdjustedTypeName(t, Nothing, imports_, Not autoconvt, Not autoconvt)
           End If
-          Return (T1 + GetNetTypeKind(t))
+          Return (tname + GetNetTypeKind(t))
         End If
       Case 10 ' imports
         Return AllImportDefs(False).ToString()
@@ -1783,15 +1776,15 @@ Public Class NetContextImpl
     ' initialization
 
     Dim proxyindex_ As Integer = 0
-    Dim imports__ As ImportDefs = Nothing
+    Dim importdefs As ImportDefs = Nothing
     Dim imports2 As String = [Imports],
     usereplicate As Boolean = (Flags And &HFF) = &H5
 
     If (Flags And &HFF) = &H2 Then ' optimize when used as include for vb-names
-      imports__ = New ImportDefs(imports2, True)
+      importdefs = New ImportDefs(imports2, True)
     ElseIf (Flags And &HFF) = 1 OrElse Flags = &H4002 Then ' [impunknowns and all] or [instancechange]
       imports2 = ""
-      imports__ = New ImportDefs(imports2, True)
+      importdefs = New ImportDefs(imports2, True)
     ElseIf Not usereplicate AndAlso Not String.IsNullOrEmpty(Prefix) AndAlso (Flags And &HFF) <> &H9 Then
       Dim importsprefix As New ImportDefs([Imports], True)
       Dim imports1st As Integer = InStr(Prefix, "|", CompareMethod.Binary)
@@ -1810,10 +1803,10 @@ Public Class NetContextImpl
         Prefix = Mid(Prefix, imports1st + 1)
         imports2 = imports0
       End If
-      imports__ = New ImportDefs(imports2, True)
+      importdefs = New ImportDefs(imports2, True)
     Else
-      imports__ = New ImportDefs(imports2, True)
-      AdjustToNetTypeName_(Prefix, imports__.Imps, False, proxyindex_)
+      importdefs = New ImportDefs(imports2, True)
+      AdjustToNetTypeName_(Prefix, importdefs.Imps, False, proxyindex_)
     End If
 
     ' used for members with overloading
@@ -1835,7 +1828,7 @@ Public Class NetContextImpl
         End If
       End If
 
-      Dim t As Type = FindTypeNoCache_(Prefix, imports__.Imps, False, proxyindex_)
+      Dim t As Type = FindTypeNoCache_(Prefix, importdefs.Imps, False, proxyindex_)
 
       ' should not have been called to display help on nothing
       If t Is Nothing Then Return ""
@@ -1851,7 +1844,7 @@ Public Class NetContextImpl
           ' after "|".
           Dim ms As Reflection.MemberInfo() = t.GetMember(descr)
           For Each m As Reflection.MemberInfo In ms
-            If GetPrototype(imports__, If(TypeOf m Is Reflection.MethodInfo AndAlso DirectCast(m, Reflection.MethodInfo).IsStatic, &H10000, 0), "", m, False, t, False, False) = paramprefix Then
+            If GetPrototype(importdefs, If(TypeOf m Is Reflection.MethodInfo AndAlso DirectCast(m, Reflection.MethodInfo).IsStatic, &H10000, 0), "", m, False, t, False, False) = paramprefix Then
               Return GetDocSummary(m, t)
             End If
           Next
@@ -1865,7 +1858,7 @@ Public Class NetContextImpl
         tname = t.AssemblyQualifiedName
       Else
         Dim autoconvt As Boolean = (Flags And &H4000) <> 0
-        tname = factoryimpl_.AdjustedTypeName(t, Nothing, imports__, Not autoconvt, Not autoconvt)
+        tname = factoryimpl_.AdjustedTypeName(t, Nothing, importdefs, Not autoconvt, Not autoconvt)
       End If
       Return (tname + GetNetTypeKind(t))
 
@@ -1873,11 +1866,11 @@ Public Class NetContextImpl
     ElseIf operation = 2 AndAlso (Flags And &H4000) = 0 AndAlso Not String.IsNullOrEmpty(Prefix) Then
       ' If multiple imports, add prefix to each import
       ' suggestlist on member uses prefix as the thing to lookup in imports
-      For i As Integer = 0 To imports__.Imps.Count - 1
-        If String.IsNullOrEmpty(imports__.Imps(i)) Then
-          imports__.Imps(i) = Prefix
+      For i As Integer = 0 To importdefs.Imps.Count - 1
+        If String.IsNullOrEmpty(importdefs.Imps(i)) Then
+          importdefs.Imps(i) = Prefix
         Else
-          imports__.Imps(i) += "." + Prefix
+          importdefs.Imps(i) += "." + Prefix
         End If
       Next
       Prefix = ""
@@ -1885,10 +1878,10 @@ Public Class NetContextImpl
 
     ' Parent contexts are asked only while no direct answer has come back. All contexts add to the
     ' same dict, so names are not repeated across the chain.
-    Dim nn As String = BuildNetNames(Flags, Prefix, imports__.Imps, [Imports], dict)
+    Dim nn As String = BuildNetNames(Flags, Prefix, importdefs.Imps, [Imports], dict)
     Dim nc As NetContextImpl = parentcontextimpl_
     While nn Is Nothing AndAlso nc IsNot Nothing
-      nn = nc.BuildNetNames(Flags, Prefix, imports__.Imps, [Imports], dict)
+      nn = nc.BuildNetNames(Flags, Prefix, importdefs.Imps, [Imports], dict)
       nc = nc.parentcontextimpl_
     End While
     If nn IsNot Nothing Then Return nn
@@ -1916,7 +1909,7 @@ Public Class NetContextImpl
       Else
         If typeprefix Then
           s.AppendLine()
-          If imports__.Imps(0).EndsWith("*") Then
+          If importdefs.Imps(0).EndsWith("*") Then
             s.AppendLine("symbol_kind=Type")
           Else
             s.AppendLine("symbol_kind=Method")
