@@ -67,11 +67,9 @@ Public Class NetFactoryImpl
             Dim result As MemberInfo = Nothing
 
             If possible IsNot Nothing AndAlso Not ambiguous Then
-                Dim savetypes As Type() = Nothing
-
                 ' Afterwards Types is reassigned to a copy of its original values. In between,
                 ' every entry is Object, so Match_ scores against the parameters alone.
-                savetypes = New Type(Types.Length - 1) {}
+                Dim savetypes As Type() = New Type(Types.Length - 1) {}
                 Array.Copy(Types, savetypes, Types.Length)
 
                 For i = 0 To Types.Length - 1
@@ -117,9 +115,7 @@ Public Class NetFactoryImpl
             ' No member matched with the real types, so every argument is retried as Object. In
             ' this pass any positive score replaces the previous pick, so the last matching member
             ' in mis wins.
-            Dim savetypes As Type() = Nothing
-
-            savetypes = New Type(Types.Length - 1) {}
+            Dim savetypes As Type() = New Type(Types.Length - 1) {}
             Array.Copy(Types, savetypes, Types.Length)
 
             For i = 0 To Types.Length - 1
@@ -258,9 +254,7 @@ Public Class NetFactoryImpl
                 ' The lookup then uses the declared array type.
                 If infos.Length > 0 AndAlso NetTypeImpl.IsParamArray(infos(infos.Length - 1)) _
                 AndAlso Types.Length = infos.Length AndAlso Not Types(Types.Length - 1).IsArray Then
-                    Dim rtparm As Type
-
-                    rtparm = infos(infos.Length - 1).ParameterType
+                    Dim rtparm As Type = infos(infos.Length - 1).ParameterType
                     If Not NetTypeImpl.IsAssignableFrom(rtparm.GetElementType(), Types(Types.Length - 1)) Then
                         Return 0
                     End If
@@ -299,9 +293,7 @@ Public Class NetFactoryImpl
                 ConvertedTypes(RealTypes.Length - 1) = RealTypes(RealTypes.Length - 1)
             End If
 
-            Dim tmi As MemberInfo
-
-            tmi = factoryimpl.FindMember(t, typemap, bf, MemberName, RealTypes, 0, False)
+            Dim tmi As MemberInfo = factoryimpl.FindMember(t, typemap, bf, MemberName, RealTypes, 0, False)
             ' The lookup is rerun with the derived signature and must land on this exact member,
             ' so only members the binder itself would pick for these types are scored.
             If tmi IsNot mi Then Return 0 'Disallow matches that aren't identical to the target member
@@ -491,7 +483,7 @@ Public Class NetFactoryImpl
     Public Function CreateAliasNetType(name As String, vbalias As String, vt As Integer) As NetTypeImpl
         ' Looked up first in the assembly that defines Object, then in the one that defines
         ' IDynamicMetaObjectProvider.
-        Dim t As Type = (New Object()).GetType().Assembly.GetType(name)
+        Dim t As Type = GetType(Object).Assembly.GetType(name)
         If t Is Nothing Then
             t = GetType(System.Dynamic.IDynamicMetaObjectProvider).Assembly.GetType(name)
             If t Is Nothing Then Return Nothing
@@ -725,15 +717,12 @@ Public Class NetFactoryImpl
     End Sub
 
     Friend Function AdjustedTypeName(t As Type, typemap As Integer(), importdefs As ImportDefs, usevbalias As Boolean, fixnested As Boolean) As String
-        Dim result As String
-
         If GetType(_TypeProxy).IsAssignableFrom(t) Then
             ' The last character of a proxy type name is read as a digit indexing realnames_,
             ' which has 8 slots.
             Dim index As Integer = CInt(t.Name.Substring(t.Name.Length - 1))
 
-            result = realnames_(index)
-            Return result
+            Return realnames_(index)
         End If
 
         ' For example, a rank-2 Int32 array becomes System.Int32(,) when no alias is applied.
@@ -857,9 +846,7 @@ Public Class NetFactoryImpl
                 End If
             End If
 
-            Dim proxy As Object
-
-            proxy = ModuleCast(value, t, typemap, False)
+            Dim proxy As Object = ModuleCast(value, t, typemap, False)
             If proxy IsNot Nothing Then
                 Return proxy
             End If
@@ -1031,7 +1018,7 @@ Public Class NetFactoryImpl
     Friend Function CreateNetDelegate(ComDelegate As IntPtr, t As Type) As NetBoxImpl
         Dim nti As NetTypeImpl = FindOrCreateNetTypeImpl(t, Nothing)
 
-        Return TryCast(callbackimpl_.CreateNetDelegate(ComDelegate, nti), NetBoxImpl)
+        Return callbackimpl_.CreateNetDelegate(ComDelegate, nti)
     End Function
 
     Friend Function NoParamMember(t As Type, typemap As Integer(), bf As BindingFlags,
@@ -1043,9 +1030,9 @@ Public Class NetFactoryImpl
         bf = bf And Not (BindingFlags.SetField Or BindingFlags.SetProperty)
         bf = bf Or BindingFlags.InvokeMethod Or BindingFlags.GetProperty Or BindingFlags.GetField
 
-        ' 16384 is &H4000, which FindMember_ does not treat as a property get, so fields and
-        ' properties are searched too.
-        Dim mi As MemberInfo = Me.FindMember_(t, typemap, bf, MemberName, New Type() {}, 16384, False)
+        ' FindMember_ does not treat &H4000 as a property get, so fields and properties are
+        ' searched too.
+        Dim mi As MemberInfo = Me.FindMember_(t, typemap, bf, MemberName, New Type() {}, &H4000, False)
 
         If mi Is Nothing Then Return Nothing
 
@@ -1065,7 +1052,7 @@ Public Class NetFactoryImpl
         bf = bf And Not (BindingFlags.SetField Or BindingFlags.SetProperty)
         bf = bf Or BindingFlags.InvokeMethod Or BindingFlags.GetProperty Or BindingFlags.GetField
 
-        Dim mi As MemberInfo = Me.FindMember_(t, typemap, bf, MemberName, New Type() {}, 16384, False)
+        Dim mi As MemberInfo = Me.FindMember_(t, typemap, bf, MemberName, New Type() {}, &H4000, False)
         If mi Is Nothing Then Return Nothing
 
         Select Case mi.MemberType
