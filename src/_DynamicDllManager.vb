@@ -42,10 +42,10 @@ Friend Module _DynamicDllManager
     ' at once.
     Using New DllManagerLock(mutex_)
       If Not DllExistsImpl(path) Then
-        Dim Converter As New TypeLibConverter()
+        Dim converter As New TypeLibConverter()
         Dim typelibAsm As AssemblyBuilder =
-        Converter.ConvertTypeLibToAssembly(
-         DirectCast(typelib, System.Object), path, 0, New _ConvertSink(),
+        converter.ConvertTypeLibToAssembly(
+         typelib, path, 0, New _ConvertSink(),
          Nothing, Nothing, False)
         ' Save takes only the file name. The directory comes from the path given to the converter.
         typelibAsm.Save(dll)
@@ -71,7 +71,7 @@ Friend Module _DynamicDllManager
         ' Cleanup runs only when something new is about to be compiled.
         DllCleanup()
 
-        Dim csc As CodeDomProvider = CodeDomProvider.CreateProvider("VisualBasic")
+        Dim provider As CodeDomProvider = CodeDomProvider.CreateProvider("VisualBasic")
 
         Dim cp As New CompilerParameters
         cp.Evidence = AppDomain.CurrentDomain.Evidence
@@ -89,10 +89,10 @@ Friend Module _DynamicDllManager
         cp.ReferencedAssemblies.Add(Err.GetType().Assembly.CodeBase)
 
         Dim symbols As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        Dim wwbaux As String = ReadFendaLinBasicAuxSource(DllName)
-        Dim auximports As String = GetTemplate(wwbaux, "Imports")
-        Dim auxextensions As String = GetTemplate(wwbaux, "Extensions")
-        Dim auxfnlookup As String = GetTemplate(wwbaux, "FileNameLookup")
+        Dim auxsource As String = ReadFendaLinBasicAuxSource(DllName)
+        Dim auximports As String = GetTemplate(auxsource, "Imports")
+        Dim auxextensions As String = GetTemplate(auxsource, "Extensions")
+        Dim auxfnlookup As String = GetTemplate(auxsource, "FileNameLookup")
         Dim extensions As String = ""
         Dim filenamelookup As String = ""
         Dim imports_ As String = ""
@@ -147,13 +147,13 @@ Friend Module _DynamicDllManager
 
         ' The templates were read before this point, because ReplaceTemplate removes their
         ' markers.
-        wwbaux = Replace(wwbaux, "[InjectCount]", CStr(inject_lines))
-        wwbaux = ReplaceTemplate(wwbaux, "Imports", auximports)
-        wwbaux = ReplaceTemplate(wwbaux, "Extensions", extensions)
-        wwbaux = ReplaceTemplate(wwbaux, "FileNameLookup", filenamelookup)
-        Sources(UBound(Sources)) = wwbaux
+        auxsource = Replace(auxsource, "[InjectCount]", CStr(inject_lines))
+        auxsource = ReplaceTemplate(auxsource, "Imports", auximports)
+        auxsource = ReplaceTemplate(auxsource, "Extensions", extensions)
+        auxsource = ReplaceTemplate(auxsource, "FileNameLookup", filenamelookup)
+        Sources(UBound(Sources)) = auxsource
 
-        Dim cr As CompilerResults = csc.CompileAssemblyFromSource(cp, Sources)
+        Dim cr As CompilerResults = provider.CompileAssemblyFromSource(cp, Sources)
         'Speed: Inject should be faster than CompileAssemblyFromFile
 
         Dim err_ As CompilerError = Nothing
@@ -356,8 +356,8 @@ Friend Module _DynamicDllManager
   End Function
 
   Friend Sub InitializeDll(DllName As INetDllName, assemb As Reflection.Assembly,
-   CallBackImpl As ComCallbackImpl)
-    CallDll(DllName, assemb, "__zInitialize", New Object() {DllName.CodeId, CallBackImpl})
+   callbackimpl As ComCallbackImpl)
+    CallDll(DllName, assemb, "__zInitialize", New Object() {DllName.CodeId, callbackimpl})
   End Sub
 
   Friend Sub TerminateDll(DllName As INetDllName, assemb As Reflection.Assembly)
