@@ -81,7 +81,7 @@ Public Class ImportDefs
 			Exit Function
 		End If
 
-		Dim nameParentClass As String = name
+		Dim shortest As String = name
 		For Each import As String In imps_
 			If Not String.IsNullOrEmpty(import) Then
 				' The import and a "." must start the name, so "System.Text" matches
@@ -90,15 +90,15 @@ Public Class ImportDefs
 				If String.Compare(Left(name, import.Length + 1), import & ".", True) = 0 Then
 					Dim suffix As String = Mid(name, import.Length + 2)
 					If Not String.IsNullOrEmpty(suffix) Then
-						If suffix.Length < nameParentClass.Length Then
-							nameParentClass = suffix
+						If suffix.Length < shortest.Length Then
+							shortest = suffix
 						End If
 					End If
 				End If
 			End If
 		Next
-		If nameParentClass.Length < name.Length Then
-			UseAlias = nameParentClass
+		If shortest.Length < name.Length Then
+			UseAlias = shortest
 			Exit Function
 		End If
 
