@@ -172,8 +172,7 @@ Friend Class _Binder : Inherits Binder
 	If rslt Is Nothing Then
 		For i As Integer = 0 To UBound(match)
 			If match(i).GetParameters().Length < types.Length Then Continue For
-			Dim ptypes() As Type = Nothing
-			ReDim ptypes(UBound(types))
+			Dim ptypes(UBound(types)) As Type
 			Dim hasDelegate As Boolean = False
 
 			For j As Integer = 0 To UBound(types)
