@@ -100,8 +100,7 @@ Public Class NetType
             If NetTypes.Length > 0 Then
                 ReDim inetypes(UBound(NetTypes))
 
-                Dim n As Integer
-                For n = 0 To UBound(inetypes)
+                For n As Integer = 0 To UBound(inetypes)
                     inetypes(n) = Impl(NetTypes(n))
                 Next
             End If
@@ -196,8 +195,7 @@ Public Class NetType
             If NetTypes.Length > 0 Then
                 ReDim inetypes(UBound(NetTypes))
 
-                Dim n As Integer
-                For n = 0 To UBound(inetypes)
+                For n As Integer = 0 To UBound(inetypes)
                     inetypes(n) = Impl(NetTypes(n))
                 Next
             End If
