@@ -63,10 +63,6 @@ Public Class NetContextImpl
     allowedtypecache_.Clear()
   End Sub
 
-  Friend Function GetFactoryImpl() As NetFactoryImpl
-    Return factoryimpl_
-  End Function
-
   ' Returns index of comma separator starting at 1-based i. 0 if not found.
   Private Shared Function FindComma(ByVal s As String, ByVal i As Integer) As Integer
     Dim nesting As Integer
